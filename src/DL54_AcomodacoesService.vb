@@ -1,10 +1,10 @@
 Imports System.Linq.Expressions
-Imports GalmelioDal
-Imports GalmelioDal.IdentDataConnection
-Imports GalmelioDal.IdentOrmModel
-Imports GalmelioMais.Core.Extensions
-Imports GalmelioServices
-Imports GalmelioServices.EnsinoBasico
+Imports InovarDal
+Imports InovarDal.IdentDataConnection
+Imports InovarDal.IdentOrmModel
+Imports InovarMais.Core.Extensions
+Imports InovarServices
+Imports InovarServices.EnsinoBasico
 Imports ServiceStack.OrmLite
 
 Partial Public Class DL54_AcomodacoesService

@@ -1,8 +1,8 @@
-Imports GalmelioDal.IdentDataConnection
+Imports InovarDal.IdentDataConnection
 Imports System.Data
-Imports GalmelioDal.IdentOrmModel
+Imports InovarDal.IdentOrmModel
 Imports ServiceStack.OrmLite
-Imports GalmelioServices
+Imports InovarServices
 Imports DL54.DL54_Service
 
 Partial Friend Class DL54_DadosProcessoHelperService

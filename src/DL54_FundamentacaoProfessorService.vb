@@ -1,9 +1,9 @@
 Imports InovarDal
-Imports MilaLia.Core
+Imports InovarMais.Core
 Imports System.Linq.Expressions
 Imports InovarDal.IdentDataConnection
 Imports InovarDal.IdentOrmModel
-Imports MilaLia.Core.Shared
+Imports InovarMais.Core.Shared
 
 
 Public Class DL54_FundamentacaoProfessorService

@@ -1,8 +1,8 @@
 Imports System.Data
-Imports GalmelioDal.IdentOrmModel
-Imports GalmelioDal.IdentDataConnection
-Imports GalmelioServices
-Imports GalmelioMais.Core.Extensions.Collections
+Imports InovarDal.IdentOrmModel
+Imports InovarDal.IdentDataConnection
+Imports InovarServices
+Imports InovarMais.Core.Extensions.Collections
 
 Partial Public Class DL54_ImportService
 

@@ -1,6 +1,6 @@
-Imports GalmelioDal
-Imports GalmelioDal.IdentDataConnection
-Imports GalmelioDal.IdentOrmModel
+Imports InovarDal
+Imports InovarDal.IdentDataConnection
+Imports InovarDal.IdentOrmModel
 Imports ServiceStack.OrmLite
 
 ''' <summary>
@@ -104,7 +104,7 @@ Public Class DL54_MedidasService
     End Function
     Public Shared Sub AtivarDesativar(anoLetivo As Integer, idMedida As Integer, descricao As String, ativa As Boolean, user As String, ip As String)
 
-        Dim userAndIp = GalmelioServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip)
+        Dim userAndIp = InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip)
 
         Using db = DBFactory.OpenDbConnection
             'Ativar a Medida
@@ -132,7 +132,7 @@ Public Class DL54_MedidasService
         ' The stored row must be read before Save so LogDiffs can compare old and new values. Id 0
         ' means new, original stays Nothing, and the change is logged as a creation.
         If m.Id <> 0 Then original = IdentDataConnection.FirstOrDefault(Of IdentOrmModel.DL54_Medida)(Function(x) x.Id = m.Id)
-        Dim saved = IdentDataConnection.Save(fromBD, GalmelioServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip))
+        Dim saved = IdentDataConnection.Save(fromBD, InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip))
         ' The caller's object receives the generated id and is the one returned.
         m.Id = saved.Id
         LogDiffs(original, fromBD, user, ip)
@@ -180,7 +180,7 @@ Public Class DL54_MedidasService
     End Sub
 
     Private Shared Sub UpdateOrdem(idsOrdens As Dictionary(Of Integer, Integer), user As String, ip As String)
-        Dim userAndIp = GalmelioServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip)
+        Dim userAndIp = InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip)
 
 
         Using db = DBFactory.OpenDbConnection
@@ -229,13 +229,13 @@ Public Class DL54_MedidasService
         Return IdentDataConnection.Any(Of IdentOrmModel.DL54_Medida)(Function(x) x.AnoLetivo = anoLetivoFrom AndAlso x.Oficial = True)
     End Function
 
-    Friend Shared Function RecuperarDeAno(anoLetivoFrom As Integer, anoLetivoTo As Integer, user As String, ip As String) As GalmelioServices.ValidationResult
+    Friend Shared Function RecuperarDeAno(anoLetivoFrom As Integer, anoLetivoTo As Integer, user As String, ip As String) As InovarServices.ValidationResult
 
         Dim userAndIp = DL54_Service.BuildUserAndIp(user, ip)
 
         Dim medidasFrom = IdentDataConnection.Select(Of IdentOrmModel.DL54_Medida)(Function(x) x.AnoLetivo = anoLetivoFrom)
         ' With no source measures, nothing is saved or logged.
-        If Not medidasFrom.Any Then Return GalmelioServices.ValidationResult.NotValidResult("Não existem medidas a recuperar.")
+        If Not medidasFrom.Any Then Return InovarServices.ValidationResult.NotValidResult("Não existem medidas a recuperar.")
 
         ' Target measures are keyed by the normalized description, so matching ignores what
         ' NormalizeString strips.
@@ -264,21 +264,21 @@ Public Class DL54_MedidasService
             End If
         Next
 
-        If Not toSave.Any Then Return GalmelioServices.ValidationResult.NotValidResult("Não foi aplicada qualquer configuração.")
+        If Not toSave.Any Then Return InovarServices.ValidationResult.NotValidResult("Não foi aplicada qualquer configuração.")
         Dim res = IdentDataConnection.SaveAllWithTransaction(toSave, userAndIp)
         ' The copy is logged whether it succeeded or not, and the failure flag is recorded in the
         ' log.
         DL54_ConfigLogService.RecuperarAnoAnterior("Medidas", anoLetivoTo, res = False, user, ip)
 
         If res Then
-            Return GalmelioServices.ValidationResult.ValidResult
+            Return InovarServices.ValidationResult.ValidResult
 
         End If
-        Return GalmelioServices.ValidationResult.NotValidResult("Não foi possível concluir a operação.")
+        Return InovarServices.ValidationResult.NotValidResult("Não foi possível concluir a operação.")
 
     End Function
     Private Shared Function NormalizeString(s As String) As String
-        Return GalmelioMais.Core.Extensions.StringExt.StripSpaces(GalmelioMais.Core.Extensions.StringExt.StripAccents(GalmelioMais.Core.Extensions.StringExt.StripExtraBlanks(s)))
+        Return InovarMais.Core.Extensions.StringExt.StripSpaces(InovarMais.Core.Extensions.StringExt.StripAccents(InovarMais.Core.Extensions.StringExt.StripExtraBlanks(s)))
     End Function
 #End Region
 

@@ -1,12 +1,12 @@
 Imports System.Data
 Imports System.Linq
-Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Extensions.Collections
-Imports GalmelioDal.IdentOrmModel
-Imports GalmelioDal.IdentDataConnection
+Imports InovarMais.Core
+Imports InovarMais.Core.Extensions.Collections
+Imports InovarDal.IdentOrmModel
+Imports InovarDal.IdentDataConnection
 Imports ServiceStack.OrmLite
 Imports SS = ServiceStack.OrmLite
-Imports GalmelioServices.EnsinoBasico
+Imports InovarServices.EnsinoBasico
 Imports DL54.DL54_Service
 
 Public Class DL54_MonitorizacaoService

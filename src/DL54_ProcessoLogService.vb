@@ -1,10 +1,10 @@
-Imports GalmelioDal
-Imports GalmelioDal.IdentOrmModel
-Imports GalmelioDal.QuestionariosCommonObjects
-Imports GalmelioMais.Core.Shared
-Imports GalmelioMais.Core.Extensions
-Imports GalmelioServices
-Imports GalmelioServices.GLOBAL_
+Imports InovarDal
+Imports InovarDal.IdentOrmModel
+Imports InovarDal.QuestionariosCommonObjects
+Imports InovarMais.Core.Shared
+Imports InovarMais.Core.Extensions
+Imports InovarServices
+Imports InovarServices.GLOBAL_
 Imports ServiceStack.OrmLite
 
 ''' <summary>
@@ -15,7 +15,7 @@ Public Class DL54_ProcessoLogService
 
 #Region "GETS"
     Public Shared Function GetAlunosComLogs(anoLetivo As Integer) As List(Of DL54_Aluno)
-        Dim infoAlunos As List(Of GalmelioServices.DALDTOs.DTOAlunoIdentSimples)
+        Dim infoAlunos As List(Of InovarServices.DALDTOs.DTOAlunoIdentSimples)
         Dim alunosComLogs As New List(Of DL54_Aluno)
         Dim idsAlunos As New List(Of Integer)
         Using db As IDbConnection = IdentDataConnection.DBFactory.OpenDbConnection

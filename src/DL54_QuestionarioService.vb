@@ -7,10 +7,10 @@ Option Strict On
 Imports System.Linq
 Imports System.Collections.Generic
 
-Imports GalmelioDal.IdentOrmModel
-Imports GalmelioDal.QuestionariosCommonObjects
+Imports InovarDal.IdentOrmModel
+Imports InovarDal.QuestionariosCommonObjects
 
-Imports GalmelioMais.Core.Extensions.Collections
+Imports InovarMais.Core.Extensions.Collections
 
 #End Region
 

@@ -1,4 +1,4 @@
-Imports GalmelioDal.IdentOrmModel
+Imports InovarDal.IdentOrmModel
 Imports System.Linq.Expressions
 
 Friend Class DL54_SubMedidasLogService
@@ -69,7 +69,7 @@ Friend Class DL54_SubMedidasLogService
         End If
 
         ' For sections, only the description is compared.
-        Dim descricaoBD As String = GalmelioDal.IdentDataConnection.GetScalar(Of GalmelioDal.IdentOrmModel.DL54_AcomodacaoCategoria, String)(Function(x) x.Descricao, Function(w) w.Id = categ.Id)
+        Dim descricaoBD As String = InovarDal.IdentDataConnection.GetScalar(Of InovarDal.IdentOrmModel.DL54_AcomodacaoCategoria, String)(Function(x) x.Descricao, Function(w) w.Id = categ.Id)
 
         If Trim(descricaoBD) <> Trim(categ.Descricao) Then
             DL54_ConfigLogService.AlteradaDePara("Sub-medidas - secções", GetDescricaoSeccao(categ), Trim(categ.Descricao), categ.AnoLetivo, user, ip)

@@ -1,6 +1,6 @@
 Imports Relatorios.Alunos
-Imports GalmelioServices
-Imports GalmelioMais.Core.Extensions
+Imports InovarServices
+Imports InovarMais.Core.Extensions
 
 Namespace Reports
     Public Class EB209f
@@ -40,7 +40,7 @@ Namespace Reports
         ''' Returns Nothing, not an empty array, when no report applies, so callers must check
         ''' before writing the result.
         ''' </summary>
-        Public Shared Function GetAllReportsAsByteArray(idProcesso As Integer, onlyIfAprovadoEE As Boolean, formato As GalmelioMais.Core.Shared.DownloadContentType) As Byte()
+        Public Shared Function GetAllReportsAsByteArray(idProcesso As Integer, onlyIfAprovadoEE As Boolean, formato As InovarMais.Core.Shared.DownloadContentType) As Byte()
 
             Dim x = GetAllReports(idProcesso, onlyIfAprovadoEE)
 
@@ -138,7 +138,7 @@ Namespace Reports
 
         End Function
 
-        Private Shared Function GetReport(conf As MyData, tipo As EB209_RTP_PEI_PIT.Relatorio, processo As DL54_ProcessoCompleto, q As GalmelioDal.QuestionariosCommonObjects.QQuestionario, resps As GalmelioDal.IdentOrmModel.DL54_QuestionarioRespostas) As Relatorios.Alunos.EB209_RTP_PEI_PIT
+        Private Shared Function GetReport(conf As MyData, tipo As EB209_RTP_PEI_PIT.Relatorio, processo As DL54_ProcessoCompleto, q As InovarDal.QuestionariosCommonObjects.QQuestionario, resps As InovarDal.IdentOrmModel.DL54_QuestionarioRespostas) As Relatorios.Alunos.EB209_RTP_PEI_PIT
 
             ' A process flagged as having a part but with no stored answers still produces no
             ' report.
@@ -212,7 +212,7 @@ Namespace Reports
 
         End Function
 
-        Private Shared Function GetDadosPerguntasRespostas(q As GalmelioDal.QuestionariosCommonObjects.QQuestionario, r As GalmelioDal.QuestionariosCommonObjects.QQuestionarioRespostas) As List(Of SubQuestionarios_Perguntas.Formula)
+        Private Shared Function GetDadosPerguntasRespostas(q As InovarDal.QuestionariosCommonObjects.QQuestionario, r As InovarDal.QuestionariosCommonObjects.QQuestionarioRespostas) As List(Of SubQuestionarios_Perguntas.Formula)
             ' The sort key nests questionnaire, section and question order. For example, 1, 2 and
             ' 3 give 100000 + 20000 + 3 = 120003. Keys stay in this order only while the section
             ' order is below 10 and the question order is below 10000.
@@ -237,7 +237,7 @@ Namespace Reports
 
         End Function
 
-        Private Shared Function GetRespostas(resps As List(Of GalmelioDal.QuestionariosCommonObjects.QResposta)) As List(Of SubQuestionarios_Perguntas.Resposta)
+        Private Shared Function GetRespostas(resps As List(Of InovarDal.QuestionariosCommonObjects.QResposta)) As List(Of SubQuestionarios_Perguntas.Resposta)
             ' No answers gives an empty list, so the report never receives Nothing here.
             If Not resps.HasItems Then Return New List(Of SubQuestionarios_Perguntas.Resposta)
 
@@ -251,7 +251,7 @@ Namespace Reports
             Return x
         End Function
 
-        Private Shared Function GetOpcoesResposta(opcoes As List(Of GalmelioDal.QuestionariosCommonObjects.QOpcaoResposta)) As List(Of SubQuestionarios_Perguntas.OpcaoResposta)
+        Private Shared Function GetOpcoesResposta(opcoes As List(Of InovarDal.QuestionariosCommonObjects.QOpcaoResposta)) As List(Of SubQuestionarios_Perguntas.OpcaoResposta)
             ' No options gives an empty list rather than Nothing.
             If Not opcoes.HasItems Then Return New List(Of SubQuestionarios_Perguntas.OpcaoResposta)
 

@@ -1,0 +1,46 @@
+Imports System.IO
+Imports Npgsql
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The tests' database: schema.sql re-applied before each test, and plain SQL to lay test rows.</summary>
+Public Module TestDb
+
+    Private ReadOnly Property ConnectionString As String
+        Get
+            Return Configuration.ConfigurationManager.ConnectionStrings("Ident").ConnectionString
+        End Get
+    End Property
+
+    Public Sub Reset()
+        Exec(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql")))
+    End Sub
+
+    ''' <summary>Runs SQL; parameters are given as name, value pairs (@name in the text).</summary>
+    Public Function Exec(sql As String, ParamArray args As Object()) As Integer
+        Using cn As New NpgsqlConnection(ConnectionString)
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                For i = 0 To args.Length - 2 Step 2
+                    cmd.Parameters.AddWithValue(CStr(args(i)), If(args(i + 1), DBNull.Value))
+                Next
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>The first column of the first row, or Nothing.</summary>
+    Public Function Scalar(sql As String, ParamArray args As Object()) As Object
+        Using cn As New NpgsqlConnection(ConnectionString)
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                For i = 0 To args.Length - 2 Step 2
+                    cmd.Parameters.AddWithValue(CStr(args(i)), If(args(i + 1), DBNull.Value))
+                Next
+                Dim r = cmd.ExecuteScalar()
+                Return If(r Is DBNull.Value, Nothing, r)
+            End Using
+        End Using
+    End Function
+
+End Module
