@@ -26,7 +26,7 @@ Partial Friend Class DL54_DadosProcessoHelperService
             res.SubMedidas = DL54_Service.GetSubMedidasValidadas(conn, idAluno, anoLetivo)
 
             'carrega as fundamentações para estas submedidas
-            res.FundamentacoesAlunoDisciplina = conn.Select(Of DL54_FundamentacaoAlunoDisciplina)(Function(x) x.IdAluno = idAluno AndAlso x.AnoLetivo = anoLetivo)
+            res.FundamentacoesAlunoDisciplina = conn.Select(Of InovarDal.IdentOrmModel.DL54_FundamentacaoAlunoDisciplina)(Function(x) x.IdAluno = idAluno AndAlso x.AnoLetivo = anoLetivo)
 
         End Using
 
@@ -72,14 +72,14 @@ Partial Friend Class DL54_DadosProcessoHelperService
     ''' Lists start empty, so callers can iterate without checking them for Nothing.
     ''' </summary>
     Friend Class DadosProcessoRaw
-        Public Property Sinalizacao As DL54_Sinalizacao
+        Public Property Sinalizacao As InovarDal.IdentOrmModel.DL54_Sinalizacao
         Public Property Processo As DL54_Processo
         Public Property Medidas As New List(Of DL54_ProcessoMedidas)
         Public Property Questionarios As New List(Of DL54_QuestionarioRespostas)
-        Public Property Estagios As New List(Of DL54_Estagio)
+        Public Property Estagios As New List(Of InovarDal.IdentOrmModel.DL54_Estagio)
         Public Property Responsaveis As New List(Of DL54_Responsavel)
         Public Property SubMedidas As New List(Of DL54_AcomodacaoAluno)
-        Public Property FundamentacoesAlunoDisciplina As New List(Of DL54_FundamentacaoAlunoDisciplina)
+        Public Property FundamentacoesAlunoDisciplina As New List(Of InovarDal.IdentOrmModel.DL54_FundamentacaoAlunoDisciplina)
 
         ''' <summary>
         ''' Only the Id of each record is set to 0, so the data can be saved as a copy; every other

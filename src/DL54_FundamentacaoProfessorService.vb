@@ -88,7 +88,7 @@ Public Class DL54_FundamentacaoProfessorService
                 Dim siglaDisciplina As String = If(siglas.ContainsKey(grupo.Key), siglas(grupo.Key), "")
 
                 For Each s In grupo
-                    Dim d As New DL54_Disciplina(s.IdDisciplina, s.IdGrupo, s.IdTurma)
+                    Dim d As New DL54_Disciplina(s.IdDisciplina, s.IdGrupo, s.IdTipoDisciplina)
                     Dim dados As New DadosAlunoDisciplina(s.IdAluno, s.AnoLetivo, s.IdTurma, CType(s.AplicacaoOrigem, AppItem), s.IdMatricula, d, siglaDisciplina)
                     lista.Add(New DL54_FundamentacaoAlunoDisciplina(s.Id, s.IdProfessor, dados, s.Fundamentacao, s.EstrategiasDificuldades))
                 Next

@@ -22,7 +22,7 @@ Public Class DL54_MonitorizacaoService
         Dim medidasPorProcesso = New Dictionary(Of Int32, List(Of Int32))
 
         Using cn As IDbConnection = DBFactory.OpenDbConnection()
-            processos = GetProcessosSimples(cn, anoLetivo)
+            processos = GetProcessosSimples(cn, anoLetivo, Nothing)
             If processos.Any Then
                 Dim idsProcessos = processos.Select(Function(x) x.Id)
                 ' Only decided measures count. Grouping by process and category lists each

@@ -248,8 +248,8 @@ Public Class DL54_ProcessoLogService
                       , dAlterado.Questionarios.FirstOrDefault(Function(x) x.Tipo = DL54_TipoQuestionario.RTP) _
                       , dOriginal.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_TipoQuestionario.RTP) _
                       , dAlterado.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_TipoQuestionario.RTP) _
-                      , New List(Of DL54_Estagio) _
-                      , New List(Of DL54_Estagio) _
+                      , New List(Of IdentOrmModel.DL54_Estagio) _
+                      , New List(Of IdentOrmModel.DL54_Estagio) _
                       , user, ip)
 
         SaveLogReport(dAlterado.Processo, DL54_TipoQuestionario.PIT, dOriginal.Processo.PIT _
@@ -269,8 +269,8 @@ Public Class DL54_ProcessoLogService
                       , dAlterado.Questionarios.FirstOrDefault(Function(x) x.Tipo = DL54_TipoQuestionario.PEI) _
                       , New List(Of DL54_Responsavel) _
                       , New List(Of DL54_Responsavel) _
-                      , New List(Of DL54_Estagio) _
-                      , New List(Of DL54_Estagio) _
+                      , New List(Of IdentOrmModel.DL54_Estagio) _
+                      , New List(Of IdentOrmModel.DL54_Estagio) _
                       , user, ip)
     End Sub
     ''' <summary>
@@ -280,8 +280,8 @@ Public Class DL54_ProcessoLogService
     Private Shared Sub SaveLogReport(processo As DL54_Processo, tipo As DL54_TipoQuestionario, _
                                      originalTemReport As Boolean, alteradoTemReport As Boolean, original As DL54_QuestionarioRespostas, _
                                      alterado As DL54_QuestionarioRespostas, originalResponsaveis As List(Of DL54_Responsavel), _
-                                     alteradoResponsaveis As List(Of DL54_Responsavel), originalEstagios As List(Of DL54_Estagio), _
-                                     alteradoEstagios As List(Of DL54_Estagio), user As String, ip As String)
+                                     alteradoResponsaveis As List(Of DL54_Responsavel), originalEstagios As List(Of IdentOrmModel.DL54_Estagio), _
+                                     alteradoEstagios As List(Of IdentOrmModel.DL54_Estagio), user As String, ip As String)
 
         ' With no altered questionnaire nothing is logged for this type, not even a removal.
         If alterado Is Nothing Then
@@ -320,7 +320,7 @@ Public Class DL54_ProcessoLogService
         ' means no change.
         Dim temDeltaEstagios As Boolean = If(
             alteradoEstagios.Count = originalEstagios.Count,
-            alteradoEstagios.Any(Function(x As DL54_Estagio) originalEstagios.Any(Function(z As DL54_Estagio) z.IsEqualTo(x)) = False), True)
+            alteradoEstagios.Any(Function(x As IdentOrmModel.DL54_Estagio) originalEstagios.Any(Function(z As IdentOrmModel.DL54_Estagio) z.IsEqualTo(x)) = False), True)
         If temDeltaEstagios Then
             logs.Add(DefaultQuestionarioPIT.SeccaoEstagios.NomeSeccao)
         End If

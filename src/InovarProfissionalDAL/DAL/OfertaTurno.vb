@@ -1,0 +1,15 @@
+Imports SubSonic
+
+Namespace Global.InovarProfissionalDAL.DAL
+
+    Public Class OfertaTurno
+        Public Shared ReadOnly Schema As New TableSchema.Table(DB.Provider, "OfertaTurno", "Pk_OfertaTurno", "Fk_OfertaCurricular")
+        Public Shared ReadOnly Pk_OfertaTurnoColumn As TableSchema.TableColumn = Schema("Pk_OfertaTurno")
+        Public Shared ReadOnly Fk_OfertaCurricularColumn As TableSchema.TableColumn = Schema("Fk_OfertaCurricular")
+
+        Public Class Columns
+            Public Shared ReadOnly Pk_OfertaTurno As TableSchema.TableColumn = Schema("Pk_OfertaTurno")
+        End Class
+    End Class
+
+End Namespace

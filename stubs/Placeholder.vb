@@ -1,0 +1,2 @@
+Namespace Global.ServiceStack.OrmLite
+End Namespace
