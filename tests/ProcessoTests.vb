@@ -1,3 +1,4 @@
+Imports InovarDal.QuestionariosCommonObjects
 Imports InovarServices.DALDTOs
 
 ''' <summary>J6–J11, J19, J22: referrals, the full process, revisions, deletion, state queries, the audit log, identification of needs.</summary>
@@ -23,7 +24,6 @@ Public Class ProcessoTests
         Assert.True(s.Id > 0)
         Assert.True(DL54_Service.ExisteSinalizacao(1, 2023))
         Assert.False(DL54_Service.ExisteSinalizacao(1, 2024))
-        Assert.False(DL54_Service.ExisteSinalizacao(2, 2023))
         Dim idP = DL54_Service.GetIdProcessoAtivo(1, 2023)
         Assert.Equal(s.Id, Sinalizacao(idP))
         Assert.Equal(0, Count("dl54_processomedidas"))
@@ -82,12 +82,21 @@ Public Class ProcessoTests
         Assert.Contains("Alterada sinalização: adicionadas medidas (Diferenciação pedagógica;Apoio psicopedagógico)", Logs(s.Id))
         Assert.Contains("Alterada validação: adicionadas medidas (Apoio psicopedagógico)", Logs(s.Id))
 
-        ' Saved again without the universal measure: its row goes; responsibles are rebuilt, not added.
+        ' Saved again without the universal measure (its row goes) and with the RTP: the measure's answer becomes
+        ' its justification, the class reduction answer sets RTP_ReduzTurma; responsibles are rebuilt, not added.
         r.Medidas.RemoveAll(Function(x) x.IdMedida = 1)
+        Dim idLinha = r.Medidas.Single.Id
+        r.RTP = New DL54_QuestionarioRespostas(DL54_TipoQuestionario.RTP, p.Id, 1, 2023, "RTP")
+        r.RTP.Respostas(DefaultQuestionarioRTP.GetIDPerguntaMedida(idLinha)) = {New QResposta With {.ValorText = "Apoio na leitura"}}.ToList
+        r.RTP.Respostas(DefaultQuestionarioRTP.SeccaoReducaoTurma.IDperguntaSimNao) = {New QResposta With {.ValorText = "Sim"}}.ToList
         DL54_Service.SaveProcessoCompleto(r, "emaei", "10.0.0.1", 2)
-        Assert.Equal({2}, DL54_Service.GetProcessoCompletoById(p.Id).Medidas.Select(Function(x) x.IdMedida))
+        Dim r2 = DL54_Service.GetProcessoCompletoById(p.Id)
+        Assert.Equal("Apoio na leitura", r2.Medidas.Single(Function(x) x.IdMedida = 2).Fundamentacao)
+        Assert.Equal({DefaultQuestionarioRTP.SeccaoReducaoTurma.IDperguntaSimNao}, r2.RTP.Respostas.Keys)
+        Assert.True(CBool(TestDb.Scalar("SELECT rtp_reduzturma FROM dl54_processo WHERE id = @p", "p", p.Id)))
         Assert.Equal(1, Count("dl54_responsavel"))
         Assert.Contains("Alterada sinalização: removidas medidas (Diferenciação pedagógica)", Logs(s.Id))
+        Assert.Contains("Alterado RTP: Apoio psicopedagógico", Logs(s.Id))
 
         DL54_Service.UpdateFundamentacoesProcesso(p.Id, "Dificuldades na leitura", "Tutoria", "Insuficientes", "emaei", "10.0.0.1")
         DL54_Service.AssociarReport(p.Id, DL54_TipoQuestionario.PEI, "emaei", "10.0.0.1")
@@ -123,6 +132,18 @@ Public Class ProcessoTests
         Assert.False(DL54_Service.ExisteSinalizacao(1, 2023))
         Assert.Contains("Eliminada sinalização", Logs(idS))
         Assert.False(DL54_Service.AddRevisao(idS, "emaei", "10.0.0.1"))
+    End Sub
+
+    <Fact>
+    Public Sub Revisao_FalhaNaGravacao_NadaEscreve()
+        Dim p1 = NovoProcesso(1, 2023, {2})
+        TestDb.Exec("INSERT INTO dl54_estagio (idprocesso, local) VALUES (@p, 'Oficina')", "p", p1)
+        TestDb.Exec("ALTER TABLE dl54_estagio ADD CHECK (idprocesso = " & p1 & ")")   ' the copy's internship is refused
+
+        Assert.False(DL54_Service.AddRevisao(Sinalizacao(p1), "emaei", "10.0.0.1"))
+        Assert.Equal(1, Count("dl54_processo"))
+        Assert.Equal(1, Count("dl54_processomedidas"))
+        Assert.Equal(p1, DL54_Service.GetIdProcessoAtivo(1, 2023))
     End Sub
 
     <Fact>

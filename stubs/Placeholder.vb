@@ -1,2 +1,0 @@
-Namespace Global.ServiceStack.OrmLite
-End Namespace
