@@ -4,9 +4,12 @@ Imports InovarServices
 
 Namespace Global.InovarProfissionalDAL.DALDTOs
 
-    Partial Public Class DTOAlunosDaDisciplinaDoProfessor
+    Public Class DTOAlunosDaDisciplinaDoProfessor
         Public Property FK_Aluno As Integer
         Public Property IDMatricula As Integer
+        Public Property NomeAluno As String
+        Public Property NumOrdem As Integer
+        Public Property Processo As Integer
     End Class
 
     ''' <summary>

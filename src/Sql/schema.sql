@@ -1,5 +1,6 @@
 -- Schema of the DL54 services on PostgreSQL 15: database dl54, schemas ident, regular and profissional.
 -- Applying it drops and recreates the three schemas (all data is lost).
+SET client_min_messages = warning;
 DROP SCHEMA IF EXISTS ident CASCADE;
 DROP SCHEMA IF EXISTS regular CASCADE;
 DROP SCHEMA IF EXISTS profissional CASCADE;
@@ -7,13 +8,10 @@ CREATE SCHEMA ident;
 CREATE SCHEMA regular;
 CREATE SCHEMA profissional;
 
--- The given SQL compares booleans with integers (pm.Decidida= 1).
-CREATE OR REPLACE FUNCTION public.dl54_bool_eq_int(boolean, integer) RETURNS boolean
+-- The given SQL compares booleans with integers (pm.Decidida= 1); every search path holds ident.
+CREATE FUNCTION ident.dl54_bool_eq_int(boolean, integer) RETURNS boolean
     LANGUAGE sql IMMUTABLE AS 'SELECT $1 = ($2 <> 0)';
-DO $$ BEGIN
-    CREATE OPERATOR ident.= (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = public.dl54_bool_eq_int);
-EXCEPTION WHEN duplicate_function THEN NULL;
-END $$;
+CREATE OPERATOR ident.= (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = ident.dl54_bool_eq_int);
 
 -- == ident: DL54 tables (measures, sub-measures, referrals, processes, logs) ==
 CREATE TABLE ident.DL54_Medida (

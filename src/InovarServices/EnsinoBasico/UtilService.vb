@@ -4,10 +4,10 @@ Imports InovarDal.DALIDENT
 Namespace Global.InovarServices.EnsinoBasico
 
     ''' <summary>
-    ''' Name and identity lookups of students and subjects. Ids with no row are absent from the
+    ''' Name and identity lookups of students, subjects and teachers, and the audit text. Ids with no row are absent from the
     ''' dictionaries; an empty id list gives an empty dictionary without a query.
     ''' </summary>
-    Partial Public Class UtilService
+    Public Class UtilService
 
         Public Shared Function DaIdentAlunos(idsAlunos As IEnumerable(Of Integer)) As Dictionary(Of Integer, IdentAluno)
             If idsAlunos Is Nothing OrElse Not idsAlunos.Any Then Return New Dictionary(Of Integer, IdentAluno)
@@ -72,6 +72,34 @@ Namespace Global.InovarServices.EnsinoBasico
             Public Property Nome As String
             Public Property Sigla As String
         End Class
+
+        ''' <summary>
+        ''' The text stored in the audit columns (CreatedBy, ModifiedBy, the logs' User): the user
+        ''' followed by the IP in parentheses, or the user alone when there is no IP; cut to max
+        ''' characters when max is given.
+        ''' </summary>
+        Public Shared Function BuildBySubSonic(user As String, ip As String, Optional max As Integer = 0) As String
+            Dim by As String = If(user, "")
+            If Not String.IsNullOrEmpty(ip) Then by = If(by.Length = 0, ip, by & " (" & ip & ")")
+            If max > 0 AndAlso by.Length > max Then by = by.Substring(0, max)
+            Return by
+        End Function
+
+        ''' <summary>
+        ''' Teacher id -> name, from the regular subsystem's teachers. Ids with no row are absent; an
+        ''' empty id list gives an empty dictionary without a query.
+        ''' </summary>
+        Public Shared Function HashNomesProfessores(idsProfessores As IEnumerable(Of Integer)) As Dictionary(Of Integer, String)
+            Dim retorno As New Dictionary(Of Integer, String)
+            If idsProfessores Is Nothing OrElse Not idsProfessores.Any Then Return retorno
+            Using cn = EscolaDb.Abrir(EscolaDb.REGULAR)
+                For Each p In cn.Query(Of NomeSigla)("SELECT Pk_Professor AS Id, Nome FROM Professor WHERE Pk_Professor = ANY(@ids)",
+                                                     New With {.ids = idsProfessores.Distinct.ToArray})
+                    retorno(p.Id) = If(p.Nome, "")
+                Next
+            End Using
+            Return retorno
+        End Function
 
     End Class
 

@@ -10,7 +10,7 @@ Namespace Global.InovarServices.GLOBAL_
         Anual = 1
     End Enum
 
-    Partial Public Class UtilService
+    Public Class UtilService
 
         ''' <summary>
         ''' The enrolment situations that count as enrolled in a class: active, and finished with
