@@ -8,15 +8,15 @@ Public Class ConfiguracaoTests
     End Sub
 
     Private Shared Function NovaMedida(ano As Integer, descricao As String, categoria As DL54_Medida_Categoria, ordem As Integer, Optional codigo As Integer = 0) As DL54.DL54_Medida
-        Return DL54_MedidasService.Save(New DL54.DL54_Medida(0, descricao, categoria, False, True, ordem, codigo, ano), "ana", "10.0.0.1")
+        Return DL54_MedidasService.Save(New DL54.DL54_Medida(0, descricao, categoria, False, True, ordem, codigo, ano), "ana", "127.0.0.1")
     End Function
 
     Private Shared Function NovaSeccao(ano As Integer, idMedida As Integer, descricao As String, ordem As Integer) As DL54_Categoria
-        Return DL54_AcomodacoesService.SaveCategoria(New DL54_Categoria(0, descricao, False, True, ordem, ano, idMedida), "ana", "10.0.0.1")
+        Return DL54_AcomodacoesService.SaveCategoria(New DL54_Categoria(0, descricao, False, True, ordem, ano, idMedida), "ana", "127.0.0.1")
     End Function
 
     Private Shared Function NovaSubMedida(seccao As DL54_Categoria, descricao As String, ordem As Integer) As DL54.DL54_Medida
-        Return DL54_AcomodacoesService.Save(New DL54.DL54_Medida(0, descricao, seccao, False, True, ordem, 0, seccao.AnoLetivo, seccao.IdMedidaParent, True), "ana", "10.0.0.1")
+        Return DL54_AcomodacoesService.Save(New DL54.DL54_Medida(0, descricao, seccao, False, True, ordem, 0, seccao.AnoLetivo, seccao.IdMedidaParent, True), "ana", "127.0.0.1")
     End Function
 
     Private Shared Sub MarcaSubMedida(idAcomodacao As Integer, ano As Integer)
@@ -38,14 +38,14 @@ Public Class ConfiguracaoTests
         Assert.True(a.Id > 0 AndAlso b.Id > a.Id)
 
         a.Descricao = "Apoio tutorial específico"
-        DL54_MedidasService.Save(a, "ana", "10.0.0.1")
+        DL54_MedidasService.Save(a, "ana", "127.0.0.1")
         Dim lidas = DL54_MedidasService.Load(2023).OrderBy(Function(x) x.Id).ToList()
         Assert.Equal({"Apoio tutorial específico", "Diferenciação pedagógica"}, lidas.Select(Function(x) x.Descricao))
         Assert.Same(DL54_Medida_Categoria.Seletivas, lidas(0).Categoria)
         Assert.Equal(2, DL54_MedidasService.GetNomeOrdemMedidasDictionary({a.Id, b.Id, a.Id}).Count)
-        Assert.Equal("ana (10.0.0.1)", TestDb.Scalar("SELECT modifiedby FROM dl54_medida WHERE id = @id", "id", a.Id))
+        Assert.Equal("ana (127.0.0.1)", TestDb.Scalar("SELECT modifiedby FROM dl54_medida WHERE id = @id", "id", a.Id))
 
-        DL54_MedidasService.Delete(a, "ana", "10.0.0.1")
+        DL54_MedidasService.Delete(a, "ana", "127.0.0.1")
         Assert.Null(DL54_MedidasService.LoadById(a.Id))
         Assert.Equal({"Adicionada: Apoio tutorial", "Adicionada: Diferenciação pedagógica",
                       "Alterada de 'Apoio tutorial' para 'Apoio tutorial específico'", "Removida: Apoio tutorial específico"}, Descricoes(2023))
@@ -58,12 +58,12 @@ Public Class ConfiguracaoTests
         NovaSubMedida(s, "Tempo suplementar", 1)
         NovaSubMedida(s, "Enunciados adaptados", 2)
 
-        DL54_MedidasService.AtivarDesativar(2023, m.Id, m.Descricao, False, "ana", "10.0.0.1")
+        DL54_MedidasService.AtivarDesativar(2023, m.Id, m.Descricao, False, "ana", "127.0.0.1")
         Assert.False(DL54_MedidasService.LoadById(m.Id).Ativa)
         Assert.Empty(DL54_AcomodacoesService.LoadCategorias(2023, m.Id, True))
         Assert.Empty(DL54_AcomodacoesService.Load(2023, True, m.Id))
 
-        DL54_MedidasService.AtivarDesativar(2023, m.Id, m.Descricao, True, "ana", "10.0.0.1")
+        DL54_MedidasService.AtivarDesativar(2023, m.Id, m.Descricao, True, "ana", "127.0.0.1")
         Assert.Equal(1, DL54_MedidasService.Load(2023, True).Count)
         Assert.Equal(2, DL54_AcomodacoesService.Load(2023, False, m.Id).Count)
         Assert.Equal("Ativada: Acomodações curriculares", Descricoes(2023).Last())
@@ -77,7 +77,7 @@ Public Class ConfiguracaoTests
         NovaMedida(2023, "C", DL54_Medida_Categoria.Universais, 9)
 
         a.Ordem = 4 : b.Ordem = 3
-        DL54_MedidasService.UpdateOrdem(New List(Of DL54.DL54_Medida) From {a, b}, "ana", "10.0.0.1")
+        DL54_MedidasService.UpdateOrdem(New List(Of DL54.DL54_Medida) From {a, b}, "ana", "127.0.0.1")
         Assert.Equal({"B", "A"}, DL54_MedidasService.Load(2023).Where(Function(x) x.IdCategoria = 3).OrderBy(Function(x) x.Ordem).Select(Function(x) x.Descricao))
         Assert.Equal(5, DL54_MedidasService.GetNextOrdem(DL54_Medida_Categoria.Adicionais.Id))
     End Sub
@@ -112,19 +112,19 @@ Public Class ConfiguracaoTests
 
         ' Section and its sub-measure off; LoadAtivas still brings back an id asked for.
         s2.Ativa = False
-        DL54_AcomodacoesService.AtivarDesactivarCategoria(s2, True, "ana", "10.0.0.1")
+        DL54_AcomodacoesService.AtivarDesactivarCategoria(s2, True, "ana", "127.0.0.1")
         Assert.Equal({x1.Id}, DL54_AcomodacoesService.LoadAtivas(2023, New List(Of Integer)).Select(Function(x) x.Id))
         Assert.Equal({x1.Id, x2.Id}, DL54_AcomodacoesService.LoadAtivas(2023, New List(Of Integer) From {x2.Id}).Select(Function(x) x.Id).OrderBy(Function(i) i))
 
         ' Activating the sub-measure activates its section again.
         Dim lida = DL54_AcomodacoesService.LoadByIds({x2.Id}).Single()
         lida.Ativa = True
-        DL54_AcomodacoesService.AtivarDesactivar(lida, "ana", "10.0.0.1")
+        DL54_AcomodacoesService.AtivarDesactivar(lida, "ana", "127.0.0.1")
         Assert.Equal(2, DL54_AcomodacoesService.LoadCategorias(2023, m.Id, True).Count)
         Assert.Equal(2, DL54_AcomodacoesService.LoadAtivas(2023, Nothing).Count)
 
         lida.DisponivelDocentes = False
-        DL54_AcomodacoesService.AtivarDesactivarDisponivelDocentes(lida, "ana", "10.0.0.1")
+        DL54_AcomodacoesService.AtivarDesactivarDisponivelDocentes(lida, "ana", "127.0.0.1")
         Assert.False(DL54_AcomodacoesService.LoadByIds({x2.Id}).Single().DisponivelDocentes)
     End Sub
 
@@ -136,13 +136,13 @@ Public Class ConfiguracaoTests
         Dim x1 = NovaSubMedida(s1, "x1", 1)
         Dim x2 = NovaSubMedida(s1, "x2", 2)
         s1.Ordem = 2 : s2.Ordem = 1 : x1.Ordem = 2 : x2.Ordem = 1
-        DL54_AcomodacoesService.UpdateOrdemCategorias(New List(Of DL54_Categoria) From {s1, s2}, "ana", "10.0.0.1")
-        DL54_AcomodacoesService.UpdateOrdem(New List(Of DL54.DL54_Medida) From {x1, x2}, "ana", "10.0.0.1")
+        DL54_AcomodacoesService.UpdateOrdemCategorias(New List(Of DL54_Categoria) From {s1, s2}, "ana", "127.0.0.1")
+        DL54_AcomodacoesService.UpdateOrdem(New List(Of DL54.DL54_Medida) From {x1, x2}, "ana", "127.0.0.1")
         Assert.Equal({"B", "A"}, DL54_AcomodacoesService.LoadCategorias(2023, m.Id).OrderBy(Function(c) c.Ordem).Select(Function(c) c.Descricao))
         Assert.Equal({"x2", "x1"}, DL54_AcomodacoesService.Load(2023, Nothing, m.Id).OrderBy(Function(c) c.Ordem).Select(Function(c) c.Descricao))
 
         x1.Descricao = "x1 novo"
-        DL54_AcomodacoesService.Save(x1, "ana", "10.0.0.1")
+        DL54_AcomodacoesService.Save(x1, "ana", "127.0.0.1")
         Assert.Contains("Descrição: x1 novo", Descricoes(2023).Last())
     End Sub
 
@@ -158,9 +158,9 @@ Public Class ConfiguracaoTests
         Assert.True(DL54_AcomodacoesService.IsEmUso(x2.Id))
         Assert.False(DL54_AcomodacoesService.IsEmUso(x3.Id))
 
-        DL54_AcomodacoesService.Delete(x3, "ana", "10.0.0.1")
-        Assert.True(DL54_AcomodacoesService.DeleteCategoria(s1, True, "ana", "10.0.0.1"))
-        Assert.True(DL54_AcomodacoesService.DeleteCategoria(s2, False, "ana", "10.0.0.1"))
+        DL54_AcomodacoesService.Delete(x3, "ana", "127.0.0.1")
+        Assert.True(DL54_AcomodacoesService.DeleteCategoria(s1, True, "ana", "127.0.0.1"))
+        Assert.True(DL54_AcomodacoesService.DeleteCategoria(s2, False, "ana", "127.0.0.1"))
         ' x1 went with its section; x2 stays, but without a section it is not listed.
         Assert.Equal(1L, TestDb.Scalar("SELECT count(*) FROM dl54_acomodacao"))
         Assert.Empty(DL54_AcomodacoesService.Load(2023, Nothing, m.Id))
@@ -174,7 +174,7 @@ Public Class ConfiguracaoTests
     <Fact>
     Public Sub Config_RecuperarPredefinidasUmaSoVez()
         Assert.False(DL54_ConfigService.TemRegistosNoAno(2023))
-        Dim res = DL54_ConfigService.RecuperarDeAno(True, 2022, 2023, False, False, False, "ana", "10.0.0.1")
+        Dim res = DL54_ConfigService.RecuperarDeAno(True, 2022, 2023, False, False, False, "ana", "127.0.0.1")
         Assert.True(res.IsValid)
         Assert.Equal("Medidas predefinidas:" & Environment.NewLine & "Finalizado com sucesso", res.Message)
 
@@ -192,7 +192,7 @@ Public Class ConfiguracaoTests
         Assert.True(seccoes.All(Function(c) DL54_AcomodacoesService.Load(2023, Nothing, idAcomodacoes).Any(Function(a) a.Categoria.Id = c.Id)))
 
         ' A second restore adds nothing.
-        DL54_ConfigService.RecuperarMedidasSubMedidasDefaults(2023, True, "ana", "10.0.0.1")
+        DL54_ConfigService.RecuperarMedidasSubMedidasDefaults(2023, True, "ana", "127.0.0.1")
         Assert.Equal(15, DL54_MedidasService.Load(2023).Count)
         Assert.False(DL54_ConfigService.ExistemMedidasConfiguradas(2023))
     End Sub
@@ -205,9 +205,9 @@ Public Class ConfiguracaoTests
         NovaSubMedida(s, "Tempo suplementar", 1)
         NovaSubMedida(s, "Leitura", 2)
         ' The target year already has the first measure (same code), spelled otherwise and inactive.
-        Dim existente = DL54_MedidasService.Save(New DL54.DL54_Medida(0, "Acomodacoes  curriculares", DL54_Medida_Categoria.Universais, False, False, 7, 2, 2023), "ana", "10.0.0.1")
+        Dim existente = DL54_MedidasService.Save(New DL54.DL54_Medida(0, "Acomodacoes  curriculares", DL54_Medida_Categoria.Universais, False, False, 7, 2, 2023), "ana", "127.0.0.1")
 
-        Dim res = DL54_ConfigService.RecuperarDeAno(2022, 2023, True, True, False, "ana", "10.0.0.1")
+        Dim res = DL54_ConfigService.RecuperarDeAno(2022, 2023, True, True, False, "ana", "127.0.0.1")
         Assert.True(res.IsValid, res.Message)
         Assert.Equal("Medidas:" & Environment.NewLine & "Finalizado com sucesso" & Environment.NewLine & Environment.NewLine &
                      "Sub-medidas:" & Environment.NewLine & "Finalizado com sucesso", res.Message)
@@ -227,13 +227,13 @@ Public Class ConfiguracaoTests
 
     <Fact>
     Public Sub Config_RecusaCopiaDeAnoSemConfiguracaoOuSemEscolha()
-        Dim res = DL54_ConfigService.RecuperarDeAno(2022, 2023, True, True, False, "ana", "10.0.0.1")
+        Dim res = DL54_ConfigService.RecuperarDeAno(2022, 2023, True, True, False, "ana", "127.0.0.1")
         Assert.False(res.IsValid)
         Assert.Equal("Medidas:" & Environment.NewLine & "Não existem medidas a recuperar." & Environment.NewLine & Environment.NewLine &
                      "Sub-medidas:" & Environment.NewLine & "Não existem sub-medidas a recuperar.", res.Message)
         Assert.Empty(Descricoes(2023))
 
-        res = DL54_ConfigService.RecuperarDeAno(False, 2022, 2023, False, False, False, "ana", "10.0.0.1")
+        res = DL54_ConfigService.RecuperarDeAno(False, 2022, 2023, False, False, False, "ana", "127.0.0.1")
         Assert.False(res.IsValid)
         Assert.Equal("Não selecionou configurações a aplicar.", res.Message)
     End Sub
@@ -246,7 +246,7 @@ Public Class ConfiguracaoTests
         Assert.Equal(1, logs.Count)
         Assert.Equal("Medidas", logs(0).Tipo)
         Assert.Equal("Adicionada: A", logs(0).Descricao)
-        Assert.Equal("ana (10.0.0.1)", logs(0).User)
+        Assert.Equal("ana (127.0.0.1)", logs(0).User)
         Assert.True(logs(0).Data > Now.AddMinutes(-5))
     End Sub
 
@@ -268,7 +268,7 @@ Public Class ConfiguracaoTests
 
     <Fact>
     Public Sub Validador_ReuneTodosOsErros()
-        DL54_ConfigService.RecuperarMedidasSubMedidasDefaults(2023, True, "ana", "10.0.0.1")
+        DL54_ConfigService.RecuperarMedidasSubMedidasDefaults(2023, True, "ana", "127.0.0.1")
         Dim porCodigo = DL54_MedidasService.Load(2023).ToDictionary(Function(x) x.CodigoInterno, Function(x) x.Id)
         ' PIT decided without significant adaptations nor insufficiency text, no justification,
         ' an additional measure proposed with no selective one.

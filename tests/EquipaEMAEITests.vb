@@ -24,8 +24,8 @@ Public Class EquipaEMAEITests
     Public Sub EquipaEMAEI_GuardaListaECoordenador()
         Dim ana As New DL54.DL54_EquipaEMAEI(0, 1, Ini2023, Fim2023, True) With {.Nome = "Ana Silva"}
         Dim rui As New DL54.DL54_EquipaEMAEI(0, 2, New Date(2023, 10, 1), New Date(2024, 6, 30), False) With {.Nome = "Rui Costa"}
-        DL54_EquipaEMAEIService.SaveEquipaEMAEI(ana, 2023, "admin", "10.0.0.1")
-        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "10.0.0.1")
+        DL54_EquipaEMAEIService.SaveEquipaEMAEI(ana, 2023, "admin", "127.0.0.1")
+        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "127.0.0.1")
 
         Assert.True(ana.Id > 0 AndAlso rui.Id > ana.Id)
         Dim equipa = DL54_EquipaEMAEIService.GetEquipaEMAEI(Ini2023, Fim2023).OrderBy(Function(x) x.Id).ToList()
@@ -40,23 +40,23 @@ Public Class EquipaEMAEITests
     <Fact>
     Public Sub Gravacao_RegistaAdicaoDatasAlteradasERemocao()
         Dim rui As New DL54.DL54_EquipaEMAEI(0, 2, Ini2023, Fim2023, False) With {.Nome = "Rui Costa"}
-        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "10.0.0.1")
+        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "127.0.0.1")
         Assert.Equal({"Adicionado elemento permanente: Rui Costa"}, Descricoes(2023))
 
         ' Same id, other end date: the row is updated and the change logged.
         Dim id = rui.Id
         rui.Termo = New Date(2024, 3, 31)
-        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "10.0.0.1")
+        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "127.0.0.1")
         Assert.Equal(id, rui.Id)
         Assert.Equal(1L, TestDb.Scalar("SELECT count(*) FROM dl54_equipaemaei"))
         Assert.Equal(New Date(2024, 3, 31), TestDb.Scalar("SELECT termo FROM dl54_equipaemaei"))
         Assert.StartsWith("Alteradas as datas do elemento permanente 'Rui Costa'", Descricoes(2023)(1))
 
         ' Saved again unchanged: nothing more is logged.
-        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "10.0.0.1")
+        DL54_EquipaEMAEIService.SaveEquipaEMAEI(rui, 2023, "admin", "127.0.0.1")
         Assert.Equal(2, Descricoes(2023).Count)
 
-        DL54_EquipaEMAEIService.DeleteEquipaEMAEI(id, "Rui Costa", False, 2023, "admin", "10.0.0.1")
+        DL54_EquipaEMAEIService.DeleteEquipaEMAEI(id, "Rui Costa", False, 2023, "admin", "127.0.0.1")
         Assert.Equal(0L, TestDb.Scalar("SELECT count(*) FROM dl54_equipaemaei"))
         Assert.Equal("Removido elemento permanente: Rui Costa", Descricoes(2023)(2))
     End Sub
@@ -107,7 +107,7 @@ Public Class EquipaEMAEITests
     <Fact>
     Public Sub RecuperarDeAno_CopiaUtilizadoresExistentesUmaSoVez()
         Assert.Equal({1, 2}, DL54_EquipaEMAEIService.GetIdsUtilizadoresParaEquipaEMAEI().OrderBy(Function(x) x))
-        Dim vazio = DL54_ConfigService.RecuperarDeAno(2022, 2023, False, False, True, "admin", "10.0.0.1")
+        Dim vazio = DL54_ConfigService.RecuperarDeAno(2022, 2023, False, False, True, "admin", "127.0.0.1")
         Assert.False(vazio.IsValid)
         Assert.Contains("Não existem elementos EMAEI a recuperar.", vazio.Message)
 
@@ -115,7 +115,7 @@ Public Class EquipaEMAEITests
         AddMembro(2, New Date(2023, 10, 1), New Date(2024, 6, 30), False)
         AddMembro(9, Ini2023, Fim2023, False) ' user no longer exists: not copied
 
-        Assert.True(DL54_ConfigService.RecuperarDeAno(2023, 2024, False, False, True, "admin", "10.0.0.1").IsValid)
+        Assert.True(DL54_ConfigService.RecuperarDeAno(2023, 2024, False, False, True, "admin", "127.0.0.1").IsValid)
         Dim copia = DL54_EquipaEMAEIService.GetEquipaEMAEI(New Date(2024, 9, 1), New Date(2025, 8, 31)).OrderBy(Function(x) x.IDUtilizador).ToList()
         Assert.Equal({1, 2}, copia.Select(Function(x) x.IDUtilizador))
         Assert.Equal(New Date(2024, 10, 1), copia(1).Inicio)
@@ -124,7 +124,7 @@ Public Class EquipaEMAEITests
         Assert.Equal(3, DL54_EquipaEMAEIService.GetEquipaEMAEI(Ini2023, Fim2023).Count)
 
         ' The target year has members now: a second copy is refused and writes nothing.
-        Dim outra = DL54_ConfigService.RecuperarDeAno(2023, 2024, False, False, True, "admin", "10.0.0.1")
+        Dim outra = DL54_ConfigService.RecuperarDeAno(2023, 2024, False, False, True, "admin", "127.0.0.1")
         Assert.False(outra.IsValid)
         Assert.Contains("Já existem elementos EMAEI configurados, pelo que nada foi alterado.", outra.Message)
         Assert.Equal(5L, TestDb.Scalar("SELECT count(*) FROM dl54_equipaemaei"))
@@ -139,7 +139,7 @@ Public Class EquipaEMAEITests
         TestDb.Exec("INSERT INTO regular.turma (pk_turma, anolectivo, fk_professordirectorturma, nome, fk_ano) VALUES (10, 2023, 30, 'A', 7)")
         TestDb.Exec("INSERT INTO regular.matricula (pk_matricula, fk_aluno, fk_turma, fk_situacaodamatricula) VALUES (100, 1, 10, 1)")
 
-        DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "rui", "10.0.0.1")
+        DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "rui", "127.0.0.1")
 
         ' The notice is sent in the background.
         For i = 1 To 100

@@ -186,7 +186,7 @@ Public Class EscolaTests
     Public Sub J23_Regular_Periodos_AcrescentaAoTextoExistente()
         TestDb.Exec(PROCESSOS)
         TestDb.Exec("INSERT INTO regular.EquipaPedagogicaSintese VALUES (500, 1, 'Bom aluno', 'Texto anterior')")
-        DL54_SintesesGlobaisService.AplicarMedidasTurmaPeriodos(False, ANO, 10, 1, -1, "prof", "10.0.0.1")
+        DL54_SintesesGlobaisService.AplicarMedidasTurmaPeriodos(False, ANO, 10, 1, -1, "prof", "127.0.0.1")
 
         ' Only Ana: Bruno has no decided measure, Carla none in the active process, Filipe's enrolment is annulled.
         Assert.Equal("500/1=Texto anterior" & NL & TextoAna(), Sinteses("regular.EquipaPedagogicaSintese"))
@@ -198,10 +198,10 @@ Public Class EscolaTests
     <Fact>
     Public Sub J23_Regular_IntercalarEMatriculaIgnorada()
         TestDb.Exec(PROCESSOS)
-        DL54_SintesesGlobaisService.AplicarMedidasTurmaPeriodos(True, ANO, 10, 2, 500, "prof", "10.0.0.1")
+        DL54_SintesesGlobaisService.AplicarMedidasTurmaPeriodos(True, ANO, 10, 2, 500, "prof", "127.0.0.1")
         Assert.Null(Sinteses("regular.EquipaPedagogicaSintesesIntercalare"))
 
-        DL54_SintesesGlobaisService.AplicarMedidasAlunoPeriodos(True, ANO, 1, 500, 2, "prof", "10.0.0.1")
+        DL54_SintesesGlobaisService.AplicarMedidasAlunoPeriodos(True, ANO, 1, 500, 2, "prof", "127.0.0.1")
         Assert.Equal("500/2=" & TextoAna(), Sinteses("regular.EquipaPedagogicaSintesesIntercalare"))
         Assert.Equal(TextoAna(), DL54_SintesesGlobaisService.GetMedidasApoioEquipaPedagogica(True, 500, 2))
         Assert.Equal("", DL54_SintesesGlobaisService.GetMedidasApoioEquipaPedagogica(False, 500, 2))
@@ -210,8 +210,8 @@ Public Class EscolaTests
     <Fact>
     Public Sub J23_Regular_Semestres_GravaTambemNoPeriodoClassico()
         TestDb.Exec(PROCESSOS)
-        DL54_SintesesGlobaisService.AplicarMedidasTurmaSemestres(ANO, 10, New OrganizacaoPeriodo(5, 1), -1, "prof", "10.0.0.1")
-        DL54_SintesesGlobaisService.AplicarMedidasAlunoSemestres(ANO, 1, 500, New OrganizacaoPeriodo(7, 0), "prof", "10.0.0.1")
+        DL54_SintesesGlobaisService.AplicarMedidasTurmaSemestres(ANO, 10, New OrganizacaoPeriodo(5, 1), -1, "prof", "127.0.0.1")
+        DL54_SintesesGlobaisService.AplicarMedidasAlunoSemestres(ANO, 1, 500, New OrganizacaoPeriodo(7, 0), "prof", "127.0.0.1")
         Assert.Equal({"500/1", "500/5", "500/7"}, Sinteses("regular.EquipaPedagogicaSintese").Split({" | "}, StringSplitOptions.None).Select(Function(s) s.Split("="c)(0)))
     End Sub
 

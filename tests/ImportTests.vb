@@ -27,7 +27,7 @@ Public Class ImportTests
         Questionario(p3, 3, 3)
 
         Dim r = DL54_ImportService.Importar(2023, 2024, New List(Of DL54_ProcessoParaImportar) From {
-            Item(p1, 1, "Ana Lopes", True, False), Item(p2, 2, "Bruno Dias", True, False), Item(p3, 3, "Carla Reis", True, True)}, 30, 2, "admin", "10.0.0.1")
+            Item(p1, 1, "Ana Lopes", True, False), Item(p2, 2, "Bruno Dias", True, False), Item(p3, 3, "Carla Reis", True, True)}, 30, 2, "admin", "127.0.0.1")
 
         Assert.Equal({1, 3}, r.Importados.Select(Function(x) x.Processo.IdAluno))
         Assert.Equal({2}, r.NaoImportadosPorFaltaMedidas.Select(Function(x) x.Processo.IdAluno))
@@ -54,7 +54,7 @@ Public Class ImportTests
         Assert.Equal(3, CInt(TestDb.Scalar("SELECT count(*) FROM dl54_processo WHERE anoletivo = 2023 AND homologacao IS NOT NULL")))
         Assert.Contains("Criada sinalização (importação do ano anterior)", DL54_ProcessoLogService.GetLogsAluno(2024, 1).Select(Function(x) x.Descricao))
 
-        Assert.Equal(0, DL54_ImportService.Importar(2023, 2024, Nothing, 30, 2, "admin", "10.0.0.1").TotalAImportar)
+        Assert.Equal(0, DL54_ImportService.Importar(2023, 2024, Nothing, 30, 2, "admin", "127.0.0.1").TotalAImportar)
     End Sub
 
     <Fact>
@@ -84,7 +84,7 @@ Public Class ImportTests
 
         c.ImportarPEI = True
         c.ImportarSubMedidas = True
-        Assert.Single(DL54_ImportService.Importar(2023, 2024, candidatos, 30, 2, "admin", "10.0.0.1").Importados)
+        Assert.Single(DL54_ImportService.Importar(2023, 2024, candidatos, 30, 2, "admin", "127.0.0.1").Importados)
         Dim novas = TestDb.Scalar("SELECT string_agg(idacomodacao || '/' || idturma || '/' || idmatricula, ',') FROM dl54_acomodacaoaluno WHERE anoletivo = 2024")
         Assert.Equal("3/80/800", novas)
         Assert.Equal(800, CInt(TestDb.Scalar("SELECT idmatricula FROM dl54_fundamentacaoalunodisciplina WHERE anoletivo = 2024")))

@@ -19,7 +19,7 @@ Public Class ProcessoTests
     <Fact>
     Public Sub Sinalizar_CriaSinalizacaoProcessoELog()
         Assert.False(DL54_Service.ExisteSinalizacao(1, 2023))
-        Dim s = DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "prof", "10.0.0.1")
+        Dim s = DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "prof", "127.0.0.1")
 
         Assert.True(s.Id > 0)
         Assert.True(DL54_Service.ExisteSinalizacao(1, 2023))
@@ -60,7 +60,7 @@ Public Class ProcessoTests
 
     <Fact>
     Public Sub ProcessoCompleto_GravaLeEAssociaRelatorio()
-        Dim s = DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "prof", "10.0.0.1")
+        Dim s = DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "prof", "127.0.0.1")
         Dim p = DL54_Service.GetProcessoCompletoAtivo(s)
         p.Medidas.Add(New DL54_ProcessoMedidas(0, p.Id, True, False, 1, 1, "", 1, ""))
         p.Medidas.Add(New DL54_ProcessoMedidas(0, p.Id, True, True, 2, 2, "", 1, ""))
@@ -68,7 +68,7 @@ Public Class ProcessoTests
         p.TemPEI = True   ' refused by the measures: no significant adaptations
         p.ResponsaveisImplementacaoMedidas.Add(New DTOElemento(0, "Rui Costa", "Matemática", 2, ""))
         p.Estagios.Add(New DL54.DL54_Estagio With {.Local = "Oficina", .Atividades = "Montagem"})
-        DL54_Service.SaveProcessoCompleto(p, "emaei", "10.0.0.1", 2)
+        DL54_Service.SaveProcessoCompleto(p, "emaei", "127.0.0.1", 2)
 
         Dim r = DL54_Service.GetProcessoCompletoById(p.Id)
         Assert.True(r.TemRTP)
@@ -89,7 +89,7 @@ Public Class ProcessoTests
         r.RTP = New DL54_QuestionarioRespostas(DL54_TipoQuestionario.RTP, p.Id, 1, 2023, "RTP")
         r.RTP.Respostas(DefaultQuestionarioRTP.GetIDPerguntaMedida(idLinha)) = {New QResposta With {.ValorText = "Apoio na leitura"}}.ToList
         r.RTP.Respostas(DefaultQuestionarioRTP.SeccaoReducaoTurma.IDperguntaSimNao) = {New QResposta With {.ValorText = "Sim"}}.ToList
-        DL54_Service.SaveProcessoCompleto(r, "emaei", "10.0.0.1", 2)
+        DL54_Service.SaveProcessoCompleto(r, "emaei", "127.0.0.1", 2)
         Dim r2 = DL54_Service.GetProcessoCompletoById(p.Id)
         Assert.Equal("Apoio na leitura", r2.Medidas.Single(Function(x) x.IdMedida = 2).Fundamentacao)
         Assert.Equal({DefaultQuestionarioRTP.SeccaoReducaoTurma.IDperguntaSimNao}, r2.RTP.Respostas.Keys)
@@ -98,8 +98,8 @@ Public Class ProcessoTests
         Assert.Contains("Alterada sinalização: removidas medidas (Diferenciação pedagógica)", Logs(s.Id))
         Assert.Contains("Alterado RTP: Apoio psicopedagógico", Logs(s.Id))
 
-        DL54_Service.UpdateFundamentacoesProcesso(p.Id, "Dificuldades na leitura", "Tutoria", "Insuficientes", "emaei", "10.0.0.1")
-        DL54_Service.AssociarReport(p.Id, DL54_TipoQuestionario.PEI, "emaei", "10.0.0.1")
+        DL54_Service.UpdateFundamentacoesProcesso(p.Id, "Dificuldades na leitura", "Tutoria", "Insuficientes", "emaei", "127.0.0.1")
+        DL54_Service.AssociarReport(p.Id, DL54_TipoQuestionario.PEI, "emaei", "127.0.0.1")
         r = DL54_Service.GetProcessoCompletoById(p.Id, s)
         Assert.Equal("Dificuldades na leitura", r.Fundamentacao)
         Assert.Equal("Insuficientes", r.IneficienciaMedidas)
@@ -111,7 +111,7 @@ Public Class ProcessoTests
     Public Sub Revisoes_CriaListaEElimina()
         Dim p1 = NovoProcesso(1, 2023, {2}, {1})
         Dim idS = Sinalizacao(p1)
-        Assert.True(DL54_Service.AddRevisao(idS, "emaei", "10.0.0.1"))
+        Assert.True(DL54_Service.AddRevisao(idS, "emaei", "127.0.0.1"))
 
         Dim lista = DL54_Service.GetListaRevisoesDaSinalizacao(idS)
         Assert.Equal(2, lista.Count)
@@ -122,16 +122,16 @@ Public Class ProcessoTests
         Assert.Equal(2, Count("dl54_processomedidas WHERE idprocesso = @p", "p", p2))
         Assert.Equal("Este processo já tem revisões.", DL54_Service.CanDeleteSinalizacao(idS, True).Message)
 
-        DL54_Service.DeleteRevisao(idS, p2, "emaei", "10.0.0.1")
+        DL54_Service.DeleteRevisao(idS, p2, "emaei", "127.0.0.1")
         Assert.Equal(p1, DL54_Service.GetIdProcessoAtivo(1, 2023))
         Assert.Equal(0, Count("dl54_processomedidas WHERE idprocesso = @p", "p", p2))
         Assert.Contains(Logs(idS), Function(x) x.StartsWith("Eliminada revisão de "))
 
         ' The last process goes with its referral.
-        DL54_Service.DeleteRevisao(idS, p1, "emaei", "10.0.0.1")
+        DL54_Service.DeleteRevisao(idS, p1, "emaei", "127.0.0.1")
         Assert.False(DL54_Service.ExisteSinalizacao(1, 2023))
         Assert.Contains("Eliminada sinalização", Logs(idS))
-        Assert.False(DL54_Service.AddRevisao(idS, "emaei", "10.0.0.1"))
+        Assert.False(DL54_Service.AddRevisao(idS, "emaei", "127.0.0.1"))
     End Sub
 
     <Fact>
@@ -140,7 +140,7 @@ Public Class ProcessoTests
         TestDb.Exec("INSERT INTO dl54_estagio (idprocesso, local) VALUES (@p, 'Oficina')", "p", p1)
         TestDb.Exec("ALTER TABLE dl54_estagio ADD CHECK (idprocesso = " & p1 & ")")   ' the copy's internship is refused
 
-        Assert.False(DL54_Service.AddRevisao(Sinalizacao(p1), "emaei", "10.0.0.1"))
+        Assert.False(DL54_Service.AddRevisao(Sinalizacao(p1), "emaei", "127.0.0.1"))
         Assert.Equal(1, Count("dl54_processo"))
         Assert.Equal(1, Count("dl54_processomedidas"))
         Assert.Equal(p1, DL54_Service.GetIdProcessoAtivo(1, 2023))
@@ -167,13 +167,13 @@ Public Class ProcessoTests
     Public Sub EliminarSinalizacao_ApagaProcessosEFilhosMantemLogs()
         Dim p1 = NovoProcesso(1, 2023, {2})
         Dim idS = Sinalizacao(p1)
-        DL54_Service.AddRevisao(idS, "emaei", "10.0.0.1")
+        DL54_Service.AddRevisao(idS, "emaei", "127.0.0.1")
         TestDb.Exec("INSERT INTO dl54_responsavel (idtipo, idprocesso, nome) SELECT 1, id, 'Rui' FROM dl54_processo")
         TestDb.Exec("INSERT INTO dl54_estagio (idprocesso, local) SELECT id, 'Oficina' FROM dl54_processo")
         Dim outro = NovoProcesso(2, 2023, {1})
 
         DL54_Service.DeleteProcessos(New List(Of Integer))
-        DL54_Service.DeleteSinalizacao(idS, "emaei", "10.0.0.1")
+        DL54_Service.DeleteSinalizacao(idS, "emaei", "127.0.0.1")
 
         Assert.Equal(1, Count("dl54_processo"))
         Assert.Equal(1, Count("dl54_processomedidas"))
@@ -224,10 +224,10 @@ Public Class ProcessoTests
 
     <Fact>
     Public Sub LogDoProcesso_PorAlunoSinalizacaoEProcesso()
-        Dim s1 = DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "prof", "10.0.0.1")
-        DL54_Service.AddSinalizacaoEProcesso(2023, 2, 20, 2, "prof", "10.0.0.1")
+        Dim s1 = DL54_Service.AddSinalizacaoEProcesso(2023, 1, 20, 2, "prof", "127.0.0.1")
+        DL54_Service.AddSinalizacaoEProcesso(2023, 2, 20, 2, "prof", "127.0.0.1")
         Dim idP = DL54_Service.GetIdProcessoAtivo(1, 2023)
-        DL54_Service.AssociarReport(idP, DL54_TipoQuestionario.RTP, "emaei", "10.0.0.1")
+        DL54_Service.AssociarReport(idP, DL54_TipoQuestionario.RTP, "emaei", "127.0.0.1")
 
         Dim alunos = DL54_ProcessoLogService.GetAlunosComLogs(2023)
         Assert.Equal({"101 - Ana Lopes", "102 - Bruno Dias"}, alunos.Select(Function(x) x.ProcessoMaisNome).OrderBy(Function(x) x))

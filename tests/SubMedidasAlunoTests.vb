@@ -1,7 +1,7 @@
 ''' <summary>J13–J15: a student's sub-measures per subject, their marking log and the teacher's justification.</summary>
 Public Class SubMedidasAlunoTests
 
-    Private Const IP As String = "10.0.0.1"
+    Private Const IP As String = "127.0.0.1"
 
     Public Sub New()
         TestDb.Reset()
