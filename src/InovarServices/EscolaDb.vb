@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports Npgsql
-
 Namespace Global.InovarServices
 
     ''' <summary>
@@ -13,9 +10,7 @@ Namespace Global.InovarServices
         Friend Const PROFISSIONAL As String = "Profissional"
 
         Friend Function Abrir(nome As String) As IDbConnection
-            Dim cn As New NpgsqlConnection(ConfigurationManager.ConnectionStrings(nome).ConnectionString)
-            cn.Open()
-            Return cn
+            Return New InovarDal.IdentDbFactory(nome).OpenDbConnection()
         End Function
 
         ''' <summary>
