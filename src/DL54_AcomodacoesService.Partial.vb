@@ -5,12 +5,12 @@ Partial Public Class DL54_AcomodacoesService
 
     ''' <summary>
     ''' The year's active sub-measures (of idMedida, when given), plus those of idsACarregarMesmoDesativadas
-    ''' even when inactive.
+    ''' (of idMedida too, when given) even when inactive.
     ''' </summary>
     Public Shared Function LoadAtivas(anoLetivo As Integer, idsACarregarMesmoDesativadas As List(Of Integer), idMedida As Integer?) As List(Of DL54_Medida)
         Dim ativas = Load(anoLetivo, True, idMedida)
         Dim ids = If(idsACarregarMesmoDesativadas, New List(Of Integer)).Except(ativas.Select(Function(x) x.Id))
-        Return ativas.Concat(LoadByIds(ids)).ToList
+        Return ativas.Concat(LoadByIds(ids).Where(Function(x) Not idMedida.HasValue OrElse x.IdMedidaParent = idMedida.Value)).ToList
     End Function
 
     ''' <summary>The highest Ordem of the sub-measures of that section, 0 when there is none.</summary>

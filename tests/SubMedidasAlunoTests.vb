@@ -168,6 +168,16 @@ Public Class SubMedidasAlunoTests
     End Sub
 
     <Fact>
+    Public Sub Formulario_DeUmaMedida_SoTemAsSubMedidasDessaMedida()
+        Gravar(Dados(10), Marcar(Dados(10), 1, 2))
+        TestDb.Exec("UPDATE dl54_acomodacao SET ativa = false WHERE id = 2")
+        Dim form = Function(idMedida As Integer) DL54_AcomodacoesAlunoService.GetAcomodacoesAlunoDisciplina(Dados(10), True, idMedida).Select(Function(x) x.Acomodacao.Id).OrderBy(Function(x) x)
+        ' The student's own sub-measures of the other measure stay off; those of this one stay on, even when inactive.
+        Assert.Equal({3}, form(2))
+        Assert.Equal({1, 2}, form(1))
+    End Sub
+
+    <Fact>
     Public Sub Listagens_DaTurma()
         GravarEMAEI(SubMedida(Dados(10), 1), SubMedida(Dados(11), 3), SubMedida(Dados(10, 2, 60), 1))
 
