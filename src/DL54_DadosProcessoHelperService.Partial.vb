@@ -35,8 +35,8 @@ Partial Friend Class DL54_DadosProcessoHelperService
     ''' Saves the data of a process in one transaction: with novaSinalizacao the referral is inserted
     ''' and the process pointed at it; the process is inserted or updated; its measures, responsibles and
     ''' internships become exactly the given lists; the given questionnaire answers are saved (none
-    ''' deleted); the given sub-measures and justifications are saved. False, with nothing written, on
-    ''' any failure.
+    ''' deleted); the given sub-measures and justifications of the process's year are saved. False, with
+    ''' nothing written, on any failure.
     ''' </summary>
     Friend Shared Function TrySaveDadosProcesso(dados As DadosProcessoRaw, novaSinalizacao As Boolean, user As String, ip As String) As Boolean
         Dim userIp = DL54_Service.BuildUserAndIp(user, ip)
@@ -66,8 +66,9 @@ Partial Friend Class DL54_DadosProcessoHelperService
                 dados.Responsaveis.ForEach(Sub(x) db.Save(x, userIp))
                 dados.Estagios.ForEach(Sub(x) db.Save(x, userIp))
                 dados.Questionarios.ForEach(Sub(x) db.Save(x, userIp))
-                dados.SubMedidas.ForEach(Sub(x) db.Save(x, userIp))
-                dados.FundamentacoesAlunoDisciplina.ForEach(Sub(x) db.Save(x, userIp))
+                ' Only those of the process's year: an import that does not carry them over leaves them in the source year.
+                dados.SubMedidas.Where(Function(x) x.AnoLetivo = dados.Processo.AnoLetivo).ToList.ForEach(Sub(x) db.Save(x, userIp))
+                dados.FundamentacoesAlunoDisciplina.Where(Function(x) x.AnoLetivo = dados.Processo.AnoLetivo).ToList.ForEach(Sub(x) db.Save(x, userIp))
 
                 t.Commit()
             End Using

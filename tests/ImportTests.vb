@@ -57,8 +57,8 @@ Public Class ImportTests
         Assert.Equal(0, DL54_ImportService.Importar(2023, 2024, Nothing, 30, 2, "admin", "127.0.0.1").TotalAImportar)
     End Sub
 
-    <Fact>
-    Public Sub Importar_CandidatosESubMedidas()
+    ''' <summary>Classes of both years, sub-measures of 2023 and 2024, and student 1's 2023 sub-measures and justification.</summary>
+    Private Shared Sub SubMedidas()
         ' Classes: student 1 in 7A (2023) and 8A (2024); student 2 only in 2023; student 3 in 2024 but ignored.
         TestDb.Exec("INSERT INTO regular.ano (pk_ano, nome, nivelensino) VALUES (7, '7', 'Básico'), (8, '8', 'Básico');" &
                     "INSERT INTO regular.turma (pk_turma, anolectivo, nome, fk_ano) VALUES (70, 2023, 'A', 7), (80, 2024, 'A', 8);" &
@@ -69,6 +69,11 @@ Public Class ImportTests
                     "INSERT INTO dl54_acomodacaoaluno (idaluno, anoletivo, idturma, aplicacaoorigem, idmatricula, iddisciplina, idgrupo, idtipodisciplina, idacomodacao) VALUES " &
                     "(1, 2023, 70, 2, 700, 5, 0, 0, 1), (1, 2023, 70, 2, 700, 6, 0, 0, 2);" &
                     "INSERT INTO dl54_fundamentacaoalunodisciplina (idaluno, anoletivo, idturma, aplicacaoorigem, idmatricula, iddisciplina, idgrupo, idtipodisciplina, fundamentacao) VALUES (1, 2023, 70, 2, 700, 5, 0, 0, 'Lento')")
+    End Sub
+
+    <Fact>
+    Public Sub Importar_CandidatosESubMedidas()
+        SubMedidas()
         Dim p1 = NovoProcesso(1, 2023, {3})
         NovoProcesso(2, 2023, {3})
         NovoProcesso(3, 2023, {3})
@@ -89,6 +94,19 @@ Public Class ImportTests
         Assert.Equal("3/80/800", novas)
         Assert.Equal(800, CInt(TestDb.Scalar("SELECT idmatricula FROM dl54_fundamentacaoalunodisciplina WHERE anoletivo = 2024")))
         Assert.Equal(2, CInt(TestDb.Scalar("SELECT count(*) FROM dl54_acomodacaoaluno WHERE anoletivo = 2023")))
+    End Sub
+
+    <Fact>
+    Public Sub Importar_SemSubMedidas_NaoAsCopia()
+        SubMedidas()
+        Dim p1 = NovoProcesso(1, 2023, {3})
+        Questionario(p1, 1, 2)
+        TestDb.Exec("UPDATE dl54_processo SET pei = true")
+
+        Assert.Single(DL54_ImportService.Importar(2023, 2024, New List(Of DL54_ProcessoParaImportar) From {Item(p1, 1, "Ana Lopes", True, False)}, 30, 2, "admin", "127.0.0.1").Importados)
+        ' The two sub-measures and the justification of 2023 as they were, and no copy in either year.
+        Assert.Equal("1/2023,2/2023,1/2023", TestDb.Scalar("SELECT string_agg(id || '/' || anoletivo, ',' ORDER BY t, id) FROM " &
+                                                       "(SELECT 1 t, id, anoletivo FROM dl54_acomodacaoaluno UNION ALL SELECT 2, id, anoletivo FROM dl54_fundamentacaoalunodisciplina) x"))
     End Sub
 
 End Class
