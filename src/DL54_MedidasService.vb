@@ -7,7 +7,7 @@ Imports ServiceStack.OrmLite
 ''' Service for the DL54 measures of a school year: loading, activation, saving, deletion, ordering,
 ''' change logging and copying between years.
 ''' </summary>
-Partial Public Class DL54_MedidasService
+Public Class DL54_MedidasService
 
     ''' <summary>
     ''' Internal codes of fixed measures. Code 0 means there is no internal code, and such measures

@@ -210,8 +210,8 @@ Public Class EscolaTests
     <Fact>
     Public Sub J23_Regular_Semestres_GravaTambemNoPeriodoClassico()
         TestDb.Exec(PROCESSOS)
-        DL54_SintesesGlobaisService.AplicarMedidasTurmaSemestres(ANO, 10, New OrganizacaoPeriodo(5, 1), -1, "prof", "127.0.0.1")
-        DL54_SintesesGlobaisService.AplicarMedidasAlunoSemestres(ANO, 1, 500, New OrganizacaoPeriodo(7, 0), "prof", "127.0.0.1")
+        DL54_SintesesGlobaisService.AplicarMedidasTurmaSemestres(ANO, 10, New OrganizacaoPeriodo With {.Id = 5, .PeriodoClassico = 1}, -1, "prof", "127.0.0.1")
+        DL54_SintesesGlobaisService.AplicarMedidasAlunoSemestres(ANO, 1, 500, New OrganizacaoPeriodo With {.Id = 7, .PeriodoClassico = 0}, "prof", "127.0.0.1")
         Assert.Equal({"500/1", "500/5", "500/7"}, Sinteses("regular.EquipaPedagogicaSintese").Split({" | "}, StringSplitOptions.None).Select(Function(s) s.Split("="c)(0)))
     End Sub
 
@@ -238,8 +238,8 @@ Public Class EscolaTests
         Assert.Equal({4, 20}, {CInt(TestDb.Scalar("SELECT Fk_Aluno FROM profissional.EquipaPedagogicaSintese")), CInt(TestDb.Scalar("SELECT Fk_Turma FROM profissional.EquipaPedagogicaSintese"))})
 
         ' Semesters write under the moment only; the ignored enrolment is skipped.
-        DL54_SintesesGlobaisProfissionalService.AplicarMedidasTurmaSemestres(ANO, 20, New OrganizacaoPeriodo(9, 2), -1, "prof", False, "")
-        DL54_SintesesGlobaisProfissionalService.AplicarMedidasTurmaSemestres(ANO, 20, New OrganizacaoPeriodo(8, 2), 510, "prof", False, "")
+        DL54_SintesesGlobaisProfissionalService.AplicarMedidasTurmaSemestres(ANO, 20, New OrganizacaoPeriodo With {.Id = 9, .PeriodoClassico = 2}, -1, "prof", False, "")
+        DL54_SintesesGlobaisProfissionalService.AplicarMedidasTurmaSemestres(ANO, 20, New OrganizacaoPeriodo With {.Id = 8, .PeriodoClassico = 2}, 510, "prof", False, "")
         Assert.Equal({"510/1", "510/9"}, Sinteses("profissional.EquipaPedagogicaSintese", "Observacoes").Split({" | "}, StringSplitOptions.None).Select(Function(s) s.Split("="c)(0)))
     End Sub
 
@@ -248,7 +248,7 @@ Public Class EscolaTests
         TestDb.Exec(PROCESSOS)
         Dim texto = DL54_SintesesGlobaisService.GetMedidasAlunoTextoParaSinteses(ANO, 4)
         DL54_SintesesGlobaisProfissionalService.AplicarMedidasTurmaPeriodos(ANO, 20, 0, -1, "prof", True, "M1")
-        DL54_SintesesGlobaisProfissionalService.AplicarMedidasAlunoSemestres(ANO, 20, 4, 510, New OrganizacaoPeriodo(9, 0), "prof", True, "M1")
+        DL54_SintesesGlobaisProfissionalService.AplicarMedidasAlunoSemestres(ANO, 20, 4, 510, New OrganizacaoPeriodo With {.Id = 9, .PeriodoClassico = 0}, "prof", True, "M1")
         Assert.Equal("M1/510/4/20=" & texto & NL & texto,
                      CStr(TestDb.Scalar("SELECT string_agg(Fk_MomentoAvaliacao || '/' || Fk_Matricula || '/' || Fk_Aluno || '/' || Fk_Turma || '=' || Observacoes, ' | ') FROM profissional.SinteseIntercalar")))
         Assert.Null(Sinteses("profissional.EquipaPedagogicaSintese", "Observacoes"))

@@ -7,19 +7,15 @@ Namespace Global.InovarServices
     ''' </summary>
     Public Class SubSistema
 
-        Private Shared _temProfissional As Boolean?
-
         Public Shared Function TemRegular() As Boolean
             Return TemTurmas(EscolaDb.REGULAR)
         End Function
 
         ''' <summary>
-        ''' With usarCache the first answer is kept for later calls.
+        ''' Asks the database each call; usarCache is taken for its callers, which all pass False.
         ''' </summary>
         Public Shared Function TemProfissional(usarCache As Boolean) As Boolean
-            If usarCache AndAlso _temProfissional.HasValue Then Return _temProfissional.Value
-            _temProfissional = TemTurmas(EscolaDb.PROFISSIONAL)
-            Return _temProfissional.Value
+            Return TemTurmas(EscolaDb.PROFISSIONAL)
         End Function
 
         Private Shared Function TemTurmas(ligacao As String) As Boolean

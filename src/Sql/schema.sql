@@ -106,11 +106,9 @@ CREATE TABLE ident.DL54_QuestionarioRespostas (
     Respostas text
 );
 
--- == ident: student identities and periods ==
+-- == ident: student identities and schools ==
 CREATE TABLE ident.Aluno (Pk_Aluno integer PRIMARY KEY, Nome text, NumeroProcesso integer, DataNascimento date);
 CREATE TABLE ident.Escola (Pk_Escola integer PRIMARY KEY, Nome text, NomeOrgaoGestao text);
--- Evaluation moments (semesters and the like); PeriodoClassico names the classic period (1-3) a moment stands for, else 0.
-CREATE TABLE ident.OrganizacaoPeriodo (Id serial PRIMARY KEY, PeriodoClassico integer NOT NULL DEFAULT 0);
 
 -- == regular: the regular school subsystem ==
 -- Tables of the generated InovarDal.DALENSINOBASICO classes (SubSonic queries of DL54_Service_PorAplicacao and DL54_SintesesGlobaisService).

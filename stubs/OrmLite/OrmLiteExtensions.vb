@@ -161,15 +161,6 @@ Namespace Global.ServiceStack.OrmLite
             Return True
         End Function
 
-        <Extension>
-        Public Function SaveAll(Of T)(db As IDbConnection, rows As IEnumerable(Of T)) As Integer
-            Dim n = 0
-            For Each row In rows
-                If db.Save(row) Then n += 1
-            Next
-            Return n
-        End Function
-
         ''' <summary>Writes only the fields named by the lambda (x => new {x.A, x.B}) on the matching rows.</summary>
         <Extension>
         Public Function UpdateOnly(Of T, TKey)(db As IDbConnection, model As T, onlyFields As Expression(Of Func(Of T, TKey)), predicate As Expression(Of Func(Of T, Boolean))) As Integer

@@ -6,9 +6,8 @@ Imports System.Reflection
 Namespace Global.ServiceStack.OrmLite
 
     ''' <summary>
-    ''' Turns the lambdas the callers pass into SQL: comparisons (=, &lt;&gt;, &lt;, &lt;=, &gt;, &gt;=, also in the
-    ''' VB forms that call Operators.CompareString/CompareObjectXxx), AndAlso, OrElse, Not, a Boolean
-    ''' member on its own, Nothing comparisons as IS NULL, HasValue, list.Contains(x.Col) as IN. Any part
+    ''' Turns the lambdas the callers pass into SQL: comparisons (=, &lt;&gt;, &lt;=, &gt;=), AndAlso, OrElse, a
+    ''' Boolean member on its own, Nothing comparisons as IS NULL, list.Contains(x.Col) as IN. Any part
     ''' that does not use the lambda's parameter (captured variables and members) is evaluated and sent
     ''' as a parameter. With qualify, columns carry their table (for joins).
     ''' </summary>
@@ -36,10 +35,6 @@ Namespace Global.ServiceStack.OrmLite
                         Dim name = If(ne.Members IsNot Nothing, MemberName(ne.Members(i)), Nothing)
                         res.Add(New KeyValuePair(Of String, String)(ColumnSql(ne.Arguments(i)), name))
                     Next
-                Case ExpressionType.MemberInit
-                    For Each b As MemberAssignment In DirectCast(body, MemberInitExpression).Bindings
-                        res.Add(New KeyValuePair(Of String, String)(ColumnSql(b.Expression), b.Member.Name))
-                    Next
                 Case Else
                     res.Add(New KeyValuePair(Of String, String)(ColumnSql(body), Nothing))
             End Select
@@ -52,7 +47,6 @@ Namespace Global.ServiceStack.OrmLite
             Dim args As IEnumerable(Of Expression)
             Select Case body.NodeType
                 Case ExpressionType.[New] : args = DirectCast(body, NewExpression).Arguments
-                Case ExpressionType.MemberInit : args = DirectCast(body, MemberInitExpression).Bindings.Cast(Of MemberAssignment).Select(Function(b) b.Expression)
                 Case Else : args = {body}
             End Select
             Return args.Select(Function(a) ParamMember(a).Member.Name).ToList()
@@ -139,35 +133,22 @@ Namespace Global.ServiceStack.OrmLite
             Select Case e.NodeType
                 Case ExpressionType.Convert, ExpressionType.ConvertChecked
                     Return Pred(DirectCast(e, UnaryExpression).Operand)
-                Case ExpressionType.AndAlso, ExpressionType.And
+                Case ExpressionType.AndAlso
                     Dim b = DirectCast(e, BinaryExpression)
                     Return "(" & Pred(b.Left) & " AND " & Pred(b.Right) & ")"
-                Case ExpressionType.OrElse, ExpressionType.Or
+                Case ExpressionType.OrElse
                     Dim b = DirectCast(e, BinaryExpression)
                     Return "(" & Pred(b.Left) & " OR " & Pred(b.Right) & ")"
-                Case ExpressionType.Not
-                    Return "NOT (" & Pred(DirectCast(e, UnaryExpression).Operand) & ")"
-                Case ExpressionType.Equal, ExpressionType.NotEqual, ExpressionType.LessThan, ExpressionType.LessThanOrEqual,
-                     ExpressionType.GreaterThan, ExpressionType.GreaterThanOrEqual
+                Case ExpressionType.Equal, ExpressionType.NotEqual, ExpressionType.LessThanOrEqual, ExpressionType.GreaterThanOrEqual
                     Dim b = DirectCast(e, BinaryExpression)
                     Return Compare(e.NodeType, b.Left, b.Right)
                 Case ExpressionType.Call
                     Return CallPred(DirectCast(e, MethodCallExpression))
                 Case ExpressionType.MemberAccess
-                    Dim m = DirectCast(e, MemberExpression)
-                    If m.Member.Name = "HasValue" AndAlso ParamMember(m.Expression) IsNot Nothing Then Return ColumnSql(m.Expression) & " IS NOT NULL"
                     Return ColumnSql(e) & " = TRUE"
             End Select
             Throw New NotSupportedException("OrmLite: unsupported condition: " & e.ToString())
         End Function
-
-        Private Shared ReadOnly CompareCalls As New Dictionary(Of String, ExpressionType) From {
-            {"CompareObjectEqual", ExpressionType.Equal}, {"ConditionalCompareObjectEqual", ExpressionType.Equal},
-            {"CompareObjectNotEqual", ExpressionType.NotEqual}, {"ConditionalCompareObjectNotEqual", ExpressionType.NotEqual},
-            {"CompareObjectLess", ExpressionType.LessThan}, {"ConditionalCompareObjectLess", ExpressionType.LessThan},
-            {"CompareObjectLessEqual", ExpressionType.LessThanOrEqual}, {"ConditionalCompareObjectLessEqual", ExpressionType.LessThanOrEqual},
-            {"CompareObjectGreater", ExpressionType.GreaterThan}, {"ConditionalCompareObjectGreater", ExpressionType.GreaterThan},
-            {"CompareObjectGreaterEqual", ExpressionType.GreaterThanOrEqual}, {"ConditionalCompareObjectGreaterEqual", ExpressionType.GreaterThanOrEqual}}
 
         Private Function CallPred(c As MethodCallExpression) As String
             If c.Method.Name = "Contains" Then
@@ -183,26 +164,15 @@ Namespace Global.ServiceStack.OrmLite
                     Return OrmMap.InList(ColumnSql(item), values, _ps)
                 End If
             End If
-            If CompareCalls.ContainsKey(c.Method.Name) AndAlso c.Arguments.Count >= 2 Then
-                Return Compare(CompareCalls(c.Method.Name), c.Arguments(0), c.Arguments(1))
-            End If
             Throw New NotSupportedException("OrmLite: unsupported call: " & c.ToString())
         End Function
 
         Private Function Compare(op As ExpressionType, l As Expression, r As Expression) As String
-            ' VB compares strings (and some other types) as Compare(a, b) op 0.
-            Dim lc = TryCast(StripConvert(l), MethodCallExpression)
-            If lc IsNot Nothing AndAlso lc.Object Is Nothing AndAlso lc.Method.Name.StartsWith("Compare") AndAlso lc.Arguments.Count >= 2 AndAlso
-               Not UsesParam(r) AndAlso IsZero(Eval(r)) Then
-                l = lc.Arguments(0) : r = lc.Arguments(1)
-            End If
             Dim opSql As String
             Select Case op
                 Case ExpressionType.Equal : opSql = " = "
                 Case ExpressionType.NotEqual : opSql = " <> "
-                Case ExpressionType.LessThan : opSql = " < "
                 Case ExpressionType.LessThanOrEqual : opSql = " <= "
-                Case ExpressionType.GreaterThan : opSql = " > "
                 Case Else : opSql = " >= "
             End Select
             For Each pair In {Tuple.Create(l, r), Tuple.Create(r, l)}
@@ -215,20 +185,12 @@ Namespace Global.ServiceStack.OrmLite
             Return Value(l) & opSql & Value(r)
         End Function
 
-        Private Shared Function IsZero(v As Object) As Boolean
-            Return v IsNot Nothing AndAlso (TypeOf v Is Integer OrElse TypeOf v Is Long OrElse TypeOf v Is Short) AndAlso Convert.ToInt64(v) = 0
-        End Function
-
         Private Function Value(e As Expression) As String
             If Not UsesParam(e) Then Return _ps.Add(Eval(e))
             If ParamMember(e) IsNot Nothing Then Return ColumnSql(e)
             Select Case e.NodeType
                 Case ExpressionType.Convert, ExpressionType.ConvertChecked
                     Return Value(DirectCast(e, UnaryExpression).Operand)
-                Case ExpressionType.Add, ExpressionType.Subtract, ExpressionType.Multiply
-                    Dim b = DirectCast(e, BinaryExpression)
-                    Dim op = If(e.NodeType = ExpressionType.Add, " + ", If(e.NodeType = ExpressionType.Subtract, " - ", " * "))
-                    Return "(" & Value(b.Left) & op & Value(b.Right) & ")"
             End Select
             Throw New NotSupportedException("OrmLite: unsupported value: " & e.ToString())
         End Function

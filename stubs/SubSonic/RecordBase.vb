@@ -29,7 +29,7 @@ Namespace SubSonic
         Protected Function GetColumnValue(Of T)(columnName As String) As T
             Dim value As Object = Nothing
             _values.TryGetValue(columnName, value)
-            Return CType(ValueConverter.ToType(value, GetType(T)), T)
+            Return CType(ServiceStack.OrmLite.OrmMap.FromDbValue(value, GetType(T)), T)
         End Function
 
         Protected Sub SetColumnValue(columnName As String, value As Object)

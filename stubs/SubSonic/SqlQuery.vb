@@ -1,5 +1,4 @@
 ' A small working stand-in for SubSonic, written from its callers: the query builder, run on PostgreSQL with parameters.
-Imports System.Reflection
 Imports System.Text
 Imports Npgsql
 
@@ -121,17 +120,13 @@ Namespace SubSonic
 
         ''' <summary>One T per row, its properties filled from the columns of the same name (ignoring case).</summary>
         Public Function ExecuteTypedList(Of T As New)() As List(Of T)
-            Dim result As New List(Of T)
-            Dim table = ExecuteDataSet().Tables(0)
-            Dim props = GetType(T).GetProperties(BindingFlags.Instance Or BindingFlags.Public).Where(Function(p) p.CanWrite AndAlso table.Columns.Contains(p.Name)).ToList()
-            For Each row As DataRow In table.Rows
-                Dim item As New T()
-                For Each p In props
-                    If row(p.Name) IsNot DBNull.Value Then p.SetValue(item, ValueConverter.ToType(row(p.Name), p.PropertyType))
-                Next
-                result.Add(item)
+            Dim ps As New Dictionary(Of String, Object)
+            For i = 0 To _parameters.Count - 1
+                ps("p" & i) = _parameters(i)
             Next
-            Return result
+            Using cn = _from.OpenConnection()
+                Return ServiceStack.OrmLite.OrmMap.ReadList(Of T)(cn, BuildSql(), ps)
+            End Using
         End Function
     End Class
 
@@ -187,14 +182,5 @@ Namespace SubSonic
             Return _query
         End Function
     End Class
-
-    Friend Module ValueConverter
-        Friend Function ToType(value As Object, type As Type) As Object
-            If value Is Nothing OrElse value Is DBNull.Value Then Return Nothing
-            Dim target = If(Nullable.GetUnderlyingType(type), type)
-            If target.IsInstanceOfType(value) Then Return value
-            Return Convert.ChangeType(value, target)
-        End Function
-    End Module
 
 End Namespace

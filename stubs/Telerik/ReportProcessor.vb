@@ -4,7 +4,6 @@ Imports System.Text
 Namespace Telerik.Reporting.Processing
 
     Public Class RenderingResult
-        Public Property Format As String
         Public Property DocumentBytes As Byte()
     End Class
 
@@ -19,7 +18,7 @@ Namespace Telerik.Reporting.Processing
                 If sb.Length > 0 Then sb.Append(ChrW(12))
                 r.WriteText(sb)
             Next
-            Return New RenderingResult() With {.Format = format, .DocumentBytes = Encoding.UTF8.GetBytes(sb.ToString())}
+            Return New RenderingResult() With {.DocumentBytes = Encoding.UTF8.GetBytes(sb.ToString())}
         End Function
 
     End Class

@@ -10,11 +10,6 @@ Namespace Global.InovarDal.IdentOrmModel
 
         Public Sub New()
         End Sub
-
-        Public Sub New(id As Integer, periodoClassico As Integer)
-            Me.Id = id
-            Me.PeriodoClassico = periodoClassico
-        End Sub
     End Class
 
 End Namespace
