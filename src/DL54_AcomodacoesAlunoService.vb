@@ -88,13 +88,15 @@ Partial Public Class DL54_AcomodacoesAlunoService
 
     Public Shared Sub SaveAcomodacoesAlunoAndAtualizaMedidasEMAEI(toSave As IEnumerable(Of DL54_SubMedidasAlunoDisciplina), user As String, ip As String, idUser As Integer)
 
-        ' SaveAndLogAcomodacoesAluno handles an empty or null toSave itself. The check below only
-        ' guards the read of the first item.
+        ' SaveAndLogAcomodacoesAluno handles an empty or null toSave itself. The checks below only
+        ' guard the read of the first sub-measure, which may sit in any group.
         Dim bu As String = UtilService.BuildBySubSonic(user, ip, 250)
         SaveAndLogAcomodacoesAluno(toSave, bu)
         If toSave Is Nothing OrElse Not toSave.Any Then Return
+        Dim first = toSave.SelectMany(Function(x) x.AcomodacoesAlunosDisciplinas).FirstOrDefault
+        If first Is Nothing Then Return
 
-        Dim dados = toSave.First.AcomodacoesAlunosDisciplinas.FirstOrDefault.DadosAlunoDisciplina
+        Dim dados = first.DadosAlunoDisciplina
         ' This runs after the save so the measures are derived from the updated sub-measures.
         AtualizaMedidasPelasSubMedidasEMAEI(dados.IdAluno, dados.AnoLetivo, user, ip, idUser)
 

@@ -157,7 +157,7 @@ Partial Public Class DL54_AcomodacoesService
 
                 Dim currentId As Integer = x.Key
 
-                db.UpdateOnly(New DL54_Acomodacao() With {.Ordem = x.Value, .ModifiedBy = user, .ModifiedOn = Now},
+                db.UpdateOnly(New DL54_Acomodacao() With {.Ordem = x.Value, .ModifiedBy = UtilService.BuildBySubSonic(user, ip, 250), .ModifiedOn = Now},
                     Function(t) New With {t.Ordem, t.ModifiedBy, t.ModifiedOn},
                           Function(z) z.Id = currentId)
             Next
@@ -252,7 +252,7 @@ Partial Public Class DL54_AcomodacoesService
             For Each x In idsOrdens
                 Dim currentId As Integer = x.Key
 
-                db.UpdateOnly(New DL54_AcomodacaoCategoria() With {.Ordem = x.Value, .ModifiedBy = user, .ModifiedOn = Now},
+                db.UpdateOnly(New DL54_AcomodacaoCategoria() With {.Ordem = x.Value, .ModifiedBy = userAndIP, .ModifiedOn = Now},
                     Function(t) New With {t.Ordem, t.ModifiedBy, t.ModifiedOn},
                           Function(z) z.Id = currentId)
             Next
@@ -327,8 +327,8 @@ Partial Public Class DL54_AcomodacoesService
 
             'Dictionary dos exitentes
             Dim existents = db.Select(Of DL54_AcomodacaoCategoria)(Function(x) x.AnoLetivo = anoLetivoTo)
-            ' Target-year categories are matched by normalized description, not by id, because
-            ' copied rows get new ids. If two share a description, the first one wins.
+            ' Target-year categories are matched by normalized description within the mapped measure,
+            ' not by id, because copied rows get new ids. If two share both, the first one wins.
             Dim dicACategs = existents.ToLookup(Function(x) NormalizeString(x.Descricao))
 
             Dim existentsAcom = db.Select(Of DL54_Acomodacao)(Function(x) x.AnoLetivo = anoLetivoTo)
@@ -349,7 +349,7 @@ Partial Public Class DL54_AcomodacoesService
                         Dim idMedidaNext = matchesIdsDimsOriginalNovo(newOrm.IdMedida)
 
                         'Como está pode não existir 
-                        Dim existent As DL54_AcomodacaoCategoria = dicACategs(NormalizeString(newOrm.Descricao)).FirstOrDefault()
+                        Dim existent As DL54_AcomodacaoCategoria = dicACategs(NormalizeString(newOrm.Descricao)).FirstOrDefault(Function(x) x.IdMedida = idMedidaNext)
                         'Com base no antigo sempre iremos assumir quando existe novo levamos como Default
 
                         If existent IsNot Nothing Then

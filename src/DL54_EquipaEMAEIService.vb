@@ -231,7 +231,7 @@ Public Class DL54_EquipaEMAEIService
             x.ModifiedBy = ""
             x.ModifiedOn = Nothing
         Next
-        Dim result = IdentDataConnection.SaveAllWithTransaction(items, userIp)
+        Dim result = IdentDataConnection.SaveAllWithTransaction(itemsRecupera, userIp)
 
         ' The audit entry is written whether or not the save succeeded, with the failure flag
         ' passed as Not result.

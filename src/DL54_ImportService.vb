@@ -90,7 +90,7 @@ Partial Public Class DL54_ImportService
                 If Not result.Questionarios.Any Then
                     results.NaoImportadosPorFaltaMedidas.Add(item)
                     Continue For
-                ElseIf item.ImportarRTP <> estadoProcessoMedidas.RTP OrElse item.ImportarPEI <> estadoProcessoMedidas.PEI OrElse item.ImportarPIT <> estadoProcessoMedidas.PIT Then
+                ElseIf item.ImportarRTP <> importarRTP OrElse item.ImportarPEI <> importarPEI OrElse item.ImportarPIT <> importarPIT Then
                     results.ImportadosComAdaptacoesPorFaltaMedidas.Add(item)
                 End If
             End If

@@ -358,9 +358,10 @@ Public Class DL54_ProcessoLogService
             Dim lstRespostas = kvp.Value
             ' Keys reaching this point exist in both answer sets, since the symmetric difference
             ' was excluded, so the indexer lookup finds the key. A question counts as changed when
-            ' any original answer differs from the first altered answer in either trimmed text
-            ' value.
-            Dim desigual As Boolean = reportOriginal.Respostas(key).Any(Function(x) (Trim(x.ValorText) = Trim(lstRespostas.First.ValorText) AndAlso Trim(x.ValorTextoLivre) = Trim(lstRespostas.First.ValorTextoLivre)) = False)
+            ' the number of answers differs or any original answer differs from the altered answer
+            ' at the same position in either trimmed text value.
+            Dim lstOriginal = reportOriginal.Respostas(key)
+            Dim desigual As Boolean = lstOriginal.Count <> lstRespostas.Count OrElse lstOriginal.Where(Function(x, i) (Trim(x.ValorText) = Trim(lstRespostas(i).ValorText) AndAlso Trim(x.ValorTextoLivre) = Trim(lstRespostas(i).ValorTextoLivre)) = False).Any
             If desigual Then
                 keysComDiff.Add(key)
             End If

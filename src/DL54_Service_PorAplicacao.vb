@@ -32,7 +32,7 @@ Public Class DL54_Service_PorAplicacao
 
         ' Grouping on all selected columns returns each subject, option group and component
         ' combination once, even when the teacher has several shifts for it.
-        Dim Dt As DataTable = DALRegular.DB.Select _
+        Dim Dt As DataTable = DALProfissional.DB.Select _
             (DALProfissional.MatrizCurricular.Fk_DisciplinaColumn.Group("IDDisciplina"), DALProfissional.MatrizCurricular.Fk_ComponenteFormacaoColumn.Group("IDComponenteFormacao"), DALProfissional.MatrizCurricular.Fk_GrupoOpcaoDisciplinarColumn.Group("IDGrupoOpcaoDisciplinar")) _
             .From(DALProfissional.ProfessorTurno.Schema) _
             .InnerJoin(DALProfissional.OfertaTurno.Pk_OfertaTurnoColumn, DALProfissional.ProfessorTurno.Fk_OfertaTurnoColumn) _
@@ -396,7 +396,7 @@ Public Class DL54_Service_PorAplicacao
               (DALProfissional.MatrizCurricular.Fk_DisciplinaColumn.Group("Fk_Disciplina"), _
                DALProfissional.MatrizCurricular.Fk_ComponenteFormacaoColumn.Group("Fk_ComponenteFormacao"), _
                DALProfissional.MatrizCurricular.Fk_GrupoOpcaoDisciplinarColumn.Group("Fk_GrupoOpcaoDisciplinar"), _
-               DALProfissional.LinhaMatricula.DataSituacaoColumn.Group("DataSituacao"), _
+               DALProfissional.LinhaMatricula.DataSituacaoColumn.Max("DataSituacao"), _
                DALProfissional.Disciplina.NomeExtensoColumn.Group("NomeExtenso"), _
                DALProfissional.Disciplina.SiglaColumn.Group("Sigla"), _
                DALProfissional.OfertaCurricular.OrdemColumn.Group("Ordem")) _

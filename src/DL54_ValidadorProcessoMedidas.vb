@@ -19,13 +19,15 @@ Public Class DL54_ValidadorProcessoMedidas
 
     Friend Shared Function GetCodsInternosEMedidasAssociadas(anoLetivo As Integer) As Dictionary(Of Integer, List(Of Integer))
         'cache
-        If _cods Is Nothing OrElse Not _cods.ContainsKey(anoLetivo) Then
-            ' Only these four internal codes are requested. Callers check ContainsKey before
-            ' reading, so a code absent from the map leaves its flag unset instead of
-            ' throwing.
-            _cods(anoLetivo) = DL54_MedidasService.GetCodsInternosEMedidasAssociadas(anoLetivo, COD_INTERNO.ADAPTACOES_SIGNIFICATIVAS_CURRICULO, COD_INTERNO.AUTONOMIA_PESSOAL_SOCIAL_ORIENTACAO_PROF, COD_INTERNO.ENSINO_ESTRUTURADO, COD_INTERNO.PIT)
-        End If
-        Return _cods(anoLetivo)
+        SyncLock _cods
+            If _cods Is Nothing OrElse Not _cods.ContainsKey(anoLetivo) Then
+                ' Only these four internal codes are requested. Callers check ContainsKey before
+                ' reading, so a code absent from the map leaves its flag unset instead of
+                ' throwing.
+                _cods(anoLetivo) = DL54_MedidasService.GetCodsInternosEMedidasAssociadas(anoLetivo, COD_INTERNO.ADAPTACOES_SIGNIFICATIVAS_CURRICULO, COD_INTERNO.AUTONOMIA_PESSOAL_SOCIAL_ORIENTACAO_PROF, COD_INTERNO.ENSINO_ESTRUTURADO, COD_INTERNO.PIT)
+            End If
+            Return _cods(anoLetivo)
+        End SyncLock
     End Function
 
     ''' <summary>

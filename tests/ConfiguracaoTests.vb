@@ -206,6 +206,8 @@ Public Class ConfiguracaoTests
         NovaSubMedida(s, "Leitura", 2)
         ' The target year already has the first measure (same code), spelled otherwise and inactive.
         Dim existente = DL54_MedidasService.Save(New DL54.DL54_Medida(0, "Acomodacoes  curriculares", DL54_Medida_Categoria.Universais, False, False, 7, 2, 2023), "ana", "127.0.0.1")
+        ' Another measure of the target year has a section of the same name: it is not the one copied into.
+        NovaSeccao(2023, NovaMedida(2023, "Tutoria", DL54_Medida_Categoria.Seletivas, 3).Id, "Avaliação", 1)
 
         Dim res = DL54_ConfigService.RecuperarDeAno(2022, 2023, True, True, False, "ana", "127.0.0.1")
         Assert.True(res.IsValid, res.Message)
@@ -214,12 +216,12 @@ Public Class ConfiguracaoTests
 
         ' The existing measure keeps its id and name and takes the state and order of the source.
         Dim medidas = DL54_MedidasService.Load(2023).OrderBy(Function(x) x.Ordem).ToList()
-        Assert.Equal({"Acomodacoes  curriculares", "Apoio tutorial"}, medidas.Select(Function(x) x.Descricao))
+        Assert.Equal({"Acomodacoes  curriculares", "Apoio tutorial", "Tutoria"}, medidas.Select(Function(x) x.Descricao))
         Assert.Equal(existente.Id, medidas(0).Id)
         Assert.True(medidas(0).Ativa)
         Dim subs = DL54_AcomodacoesService.Load(2023, Nothing, existente.Id)
         Assert.Equal({"Leitura", "Tempo suplementar"}, subs.Select(Function(x) x.Descricao).OrderBy(Function(d) d))
-        Assert.True(subs.All(Function(x) x.Categoria.Descricao = "Avaliação" AndAlso x.Categoria.Id <> s.Id))
+        Assert.True(subs.All(Function(x) x.Categoria.Descricao = "Avaliação" AndAlso x.Categoria.Id <> s.Id AndAlso x.Categoria.IdMedidaParent = existente.Id))
         Assert.Equal(2, DL54_AcomodacoesService.Load(2022, Nothing, m.Id).Count)
         Assert.True(DL54_ConfigService.ExistemAcomodacoesConfiguradas(2023) AndAlso DL54_ConfigService.TemRegistosNoAno(2023))
         Assert.Equal(2, Descricoes(2023).Where(Function(d) d = "Recuperados os registos do ano letivo de 2022/23").Count())

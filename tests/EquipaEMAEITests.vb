@@ -122,6 +122,7 @@ Public Class EquipaEMAEITests
         Assert.Equal(New Date(2025, 6, 30), copia(1).Termo)
         Assert.True(copia(0).IsCoordenador)
         Assert.Equal(3, DL54_EquipaEMAEIService.GetEquipaEMAEI(Ini2023, Fim2023).Count)
+        Assert.Null(TestDb.Scalar("SELECT modifiedby FROM dl54_equipaemaei WHERE idutilizador = 9"))
 
         ' The target year has members now: a second copy is refused and writes nothing.
         Dim outra = DL54_ConfigService.RecuperarDeAno(2023, 2024, False, False, True, "admin", "127.0.0.1")

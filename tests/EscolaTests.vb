@@ -119,6 +119,8 @@ Public Class EscolaTests
         Assert.Empty(DL54_Service_PorAplicacao.GetDisciplinasAlunoMatriculado(AppItem.INTERNET, 502))
         Assert.Single(DL54_Service_PorAplicacao.GetDisciplinasAlunoMatriculado(AppItem.INTERNET, 502, True))
 
+        ' Duarte's second, later line in Física gives the subject once.
+        TestDb.Exec("INSERT INTO profissional.OfertaTurno VALUES (412,310); INSERT INTO profissional.LinhaMatricula VALUES (510,412,1,'2024-10-20')")
         Assert.Equal({"Física", "Tecnologias - F. Técnica"}, DL54_Service_PorAplicacao.GetDisciplinasAlunoMatriculado(AppItem.Profissional, 510).Select(Function(d) d.NomeExtenso))
         Assert.Equal({"Física"}, DL54_Service_PorAplicacao.GetDisciplinasAlunoMatriculado(AppItem.Profissional, 511).Select(Function(d) d.NomeExtenso))
     End Sub

@@ -97,6 +97,12 @@ Public Class ProcessoTests
         Assert.Equal(1, Count("dl54_responsavel"))
         Assert.Contains("Alterada sinalização: removidas medidas (Diferenciação pedagógica)", Logs(s.Id))
         Assert.Contains("Alterado RTP: Apoio psicopedagógico", Logs(s.Id))
+        ' A question with two answers, saved again unchanged, logs nothing more.
+        r2.RTP.Respostas("RTP.AdaptacoesAvaliacao.Adaptacoes") = {New QResposta With {.ValorText = "Tempo extra"}, New QResposta With {.ValorText = "Enunciados adaptados"}}.ToList
+        DL54_Service.SaveProcessoCompleto(r2, "emaei", "127.0.0.1", 2)
+        Dim nLogs = Logs(s.Id).Count
+        DL54_Service.SaveProcessoCompleto(DL54_Service.GetProcessoCompletoById(p.Id), "emaei", "127.0.0.1", 2)
+        Assert.Equal(nLogs, Logs(s.Id).Count)
 
         DL54_Service.UpdateFundamentacoesProcesso(p.Id, "Dificuldades na leitura", "Tutoria", "Insuficientes", "emaei", "127.0.0.1")
         DL54_Service.AssociarReport(p.Id, DL54_TipoQuestionario.PEI, "emaei", "127.0.0.1")

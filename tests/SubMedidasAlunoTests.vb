@@ -107,7 +107,9 @@ Public Class SubMedidasAlunoTests
     <Fact>
     Public Sub EMAEI_DecideAsMedidasDoProcesso()
         Gravar(Dados(10), Marcar(Dados(10), 1))
-        GravarEMAEI(SubMedida(Dados(11), 3), SubMedida(Dados(10), 2))
+        ' A first group without entries: the student comes from the next one.
+        Dim vazio = New DL54_SubMedidasAlunoDisciplina(DL54_AcomodacoesService.LoadByIds({3}).Single(), New List(Of DL54_Sub_MedidaAlunoDisciplina))
+        GravarEMAEI(vazio, SubMedida(Dados(11), 3), SubMedida(Dados(10), 2))
 
         Assert.Equal(1, Count("dl54_processo"))
         Assert.Equal("1,2", MedidasProcesso("decidida"))
