@@ -151,13 +151,15 @@ Partial Public Class DL54_AcomodacoesService
 
     Private Shared Sub UpdateOrdem(idsOrdens As Dictionary(Of Integer, Integer), user As String, ip As String)
 
+        Dim userAndIP As String = UtilService.BuildBySubSonic(user, ip, 250)
+
         Using db = DBFactory.OpenDbConnection()
             'AJustado para lista entretanto
             For Each x In idsOrdens
 
                 Dim currentId As Integer = x.Key
 
-                db.UpdateOnly(New DL54_Acomodacao() With {.Ordem = x.Value, .ModifiedBy = UtilService.BuildBySubSonic(user, ip, 250), .ModifiedOn = Now},
+                db.UpdateOnly(New DL54_Acomodacao() With {.Ordem = x.Value, .ModifiedBy = userAndIP, .ModifiedOn = Now},
                     Function(t) New With {t.Ordem, t.ModifiedBy, t.ModifiedOn},
                           Function(z) z.Id = currentId)
             Next
