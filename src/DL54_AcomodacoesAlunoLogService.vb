@@ -36,7 +36,7 @@ Public Class DL54_AcomodacoesAlunoLogService
                 descrDisciplina = tuple.Item1
                 grupoReduzido = tuple.Item2
                 ' Only for application 2 the group option text is appended to the discipline name.
-                If app = 2 Then descrDisciplina &= UtilService.ConstroiGrupoOpcaoDisciplinar(l.IdGrupo, False)
+                If app = InovarMais.Core.Shared.AppItem.INTERNET Then descrDisciplina &= UtilService.ConstroiGrupoOpcaoDisciplinar(l.IdGrupo, False)
             End If
 
             r.Add(New DL54_Log(descrDisciplina, GetTextoAcao(l.Deleted), l.Descricao, l.Data, l.User) With {.GrupoReduzido = grupoReduzido})

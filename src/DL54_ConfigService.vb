@@ -35,7 +35,7 @@ Public Class DL54_ConfigService
         Using conn = IdentDataConnection.DBFactory.OpenDbConnection()
             conn.SaveAll(defaultMedidas, user)
 
-            Dim defaultMedidaOficial = defaultMedidas.FirstOrDefault(Function(x) x.CodigoInterno = 2)
+            Dim defaultMedidaOficial = defaultMedidas.FirstOrDefault(Function(x) x.CodigoInterno = DL54_MedidasService.CodInternoAcomodacoesCurriculares)
             ' The Id is read after SaveAll, so it relies on the save having filled in the stored
             ' key. If no default has CodigoInterno 2, FirstOrDefault returns Nothing and this line
             ' throws.

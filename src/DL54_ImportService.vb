@@ -76,15 +76,15 @@ Partial Public Class DL54_ImportService
                 If Not estadoProcessoMedidas.RTP Then
                     ' Questionnaire Tipo 1, 2 and 3 go with RTP, PEI and PIT here. A plan the new
                     ' measures no longer allow loses its questionnaires and its import flag.
-                    result.Questionarios.RemoveAll(Function(x) x.Tipo = 1)
+                    result.Questionarios.RemoveAll(Function(x) x.Tipo = DL54_TipoQuestionario.RTP)
                     importarRTP = False
                 End If
                 If Not estadoProcessoMedidas.PEI Then
-                    result.Questionarios.RemoveAll(Function(x) x.Tipo = 2)
+                    result.Questionarios.RemoveAll(Function(x) x.Tipo = DL54_TipoQuestionario.PEI)
                     importarPEI = False
                 End If
                 If Not estadoProcessoMedidas.PIT Then
-                    result.Questionarios.RemoveAll(Function(x) x.Tipo = 3)
+                    result.Questionarios.RemoveAll(Function(x) x.Tipo = DL54_TipoQuestionario.PIT)
                     importarPIT = False
                 End If
                 If Not result.Questionarios.Any Then

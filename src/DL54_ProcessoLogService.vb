@@ -246,8 +246,8 @@ Public Class DL54_ProcessoLogService
                       , dAlterado.Processo.RTP _
                       , dOriginal.Questionarios.FirstOrDefault(Function(x) x.Tipo = DL54_TipoQuestionario.RTP) _
                       , dAlterado.Questionarios.FirstOrDefault(Function(x) x.Tipo = DL54_TipoQuestionario.RTP) _
-                      , dOriginal.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_TipoQuestionario.RTP) _
-                      , dAlterado.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_TipoQuestionario.RTP) _
+                      , dOriginal.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_ResponsavelType.ResponsaveisImplementacaoMedidasRTP) _
+                      , dAlterado.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_ResponsavelType.ResponsaveisImplementacaoMedidasRTP) _
                       , New List(Of IdentOrmModel.DL54_Estagio) _
                       , New List(Of IdentOrmModel.DL54_Estagio) _
                       , user, ip)
@@ -256,8 +256,8 @@ Public Class DL54_ProcessoLogService
                       , dAlterado.Processo.PIT _
                       , dOriginal.Questionarios.FirstOrDefault(Function(x) x.Tipo = DL54_TipoQuestionario.PIT) _
                       , dAlterado.Questionarios.FirstOrDefault(Function(x) x.Tipo = DL54_TipoQuestionario.PIT) _
-                      , dOriginal.Responsaveis.FindAll(Function(x) x.IdTipo = 2) _
-                      , dAlterado.Responsaveis.FindAll(Function(x) x.IdTipo = 2) _
+                      , dOriginal.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_ResponsavelType.ResponsaveisImplementacaoMedidasPIT) _
+                      , dAlterado.Responsaveis.FindAll(Function(x) x.IdTipo = DL54_ResponsavelType.ResponsaveisImplementacaoMedidasPIT) _
                       , dOriginal.Estagios _
                       , dAlterado.Estagios _
                       , user, ip)

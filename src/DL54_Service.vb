@@ -1038,7 +1038,7 @@ Partial Public Class DL54_Service
         If Not ExisteSinalizacao(idAluno, anoLetivo) Then Return Nothing
 
         ' Only decided measures with this internal code count, and Proposta is not filtered.
-        Return TemMedidasByCodsInternos(idAluno, anoLetivo, New List(Of Integer) From {12}, True, Nothing)
+        Return TemMedidasByCodsInternos(idAluno, anoLetivo, New List(Of Integer) From {DL54_MedidasService.CodInternoAdaptacoesSignificativas}, True, Nothing)
 
     End Function
 End Class
