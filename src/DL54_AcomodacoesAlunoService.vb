@@ -116,7 +116,6 @@ Partial Public Class DL54_AcomodacoesAlunoService
         ' A zero student or school year skips the process check. Any sub-measures passed to the
         ' public save have already been written by then.
         If anoLetivo = 0 OrElse idAluno = 0 Then Return New DL54_ResultadoGravacaoAcomodacoes(DL54_TipoResultadoGravacaoAcomodacoes.Nenhum)
-        Dim bu As String = UtilService.BuildBySubSonic(user, ip, 250)
         Using db = DBFactory.OpenDbConnection()
 
             Dim idProcesso As Integer = 0
@@ -192,8 +191,6 @@ Partial Public Class DL54_AcomodacoesAlunoService
 
 
         If anoLetivo = 0 OrElse idAluno = 0 Then Return
-
-        Dim bu As String = UtilService.BuildBySubSonic(user, ip, 250)
 
         Using db = DBFactory.OpenDbConnection()
 
@@ -304,7 +301,6 @@ Partial Public Class DL54_AcomodacoesAlunoService
 
     Public Shared Function GetDisciplinasAlunoComAcomodacoes(idMatricula As Integer, aplicacao As AppItem) As List(Of DL54_AlunoAcomodacoesDisciplina)
 
-        Dim toReturn As New List(Of DL54_AlunoAcomodacoesDisciplina)
         Dim acomodacoesAluno = GetAcomodacoesAluno(idMatricula, aplicacao)
 
         Return GetDisciplinasAlunoComAcomodacoes(acomodacoesAluno)

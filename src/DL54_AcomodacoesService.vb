@@ -194,8 +194,7 @@ Partial Public Class DL54_AcomodacoesService
     End Function
 
     Private Shared Function ConvertToCategoria(fromBD As DL54_AcomodacaoCategoria) As DL54_Categoria
-        Dim c As New DL54_Categoria(fromBD.Id, fromBD.Descricao, fromBD.Oficial, fromBD.Ativa, fromBD.Ordem, fromBD.AnoLetivo, fromBD.IdMedida)
-        Return c
+        Return New DL54_Categoria(fromBD.Id, fromBD.Descricao, fromBD.Oficial, fromBD.Ativa, fromBD.Ordem, fromBD.AnoLetivo, fromBD.IdMedida)
     End Function
 
     Private Shared Function ConvertToCategorias(fromBD As IEnumerable(Of DL54_AcomodacaoCategoria)) As List(Of DL54_Categoria)

@@ -71,7 +71,6 @@ Public Class DL54_ConfigService
          medidas As Boolean, acomodacoes As Boolean, emaei As Boolean,
          user As String, ip As String) As InovarServices.ValidationResult
 
-        Dim feedBackParts As List(Of String) = New List(Of String)
         Dim feedBack As List(Of String) = New List(Of String)
         Dim success As Boolean
         Dim recup As List(Of Tuple(Of String, InovarServices.ValidationResult)) = New List(Of Tuple(Of String, InovarServices.ValidationResult))
@@ -123,7 +122,6 @@ Public Class DL54_ConfigService
        medidas As Boolean, acomodacoes As Boolean, emaei As Boolean,
        user As String, ip As String) As InovarServices.ValidationResult
 
-        Dim feedBackParts As List(Of String) = New List(Of String)
         Dim feedBack As List(Of String) = New List(Of String)
         Dim success As Boolean
         Dim recup As List(Of Tuple(Of String, InovarServices.ValidationResult)) = New List(Of Tuple(Of String, InovarServices.ValidationResult))

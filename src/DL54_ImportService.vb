@@ -13,7 +13,6 @@ Partial Public Class DL54_ImportService
         Public Property ImportadosComAdaptacoesPorFaltaMedidas As List(Of DL54_ProcessoParaImportar)
 
         Sub New(totalAImportar As Integer)
-            Me.TotalAImportar = 0
             Importados = New List(Of DL54_ProcessoParaImportar)
             NaoImportadosPorFaltaMedidas = New List(Of DL54_ProcessoParaImportar)
             ImportadosComAdaptacoesPorFaltaMedidas = New List(Of DL54_ProcessoParaImportar)

@@ -306,8 +306,6 @@ Partial Public Class DL54_Service
     ''' ExisteSinalizacao, or duplicates are created.
     ''' </summary>
     Public Shared Function AddSinalizacaoEProcesso(anoLetivo As Integer, idAluno As Integer, idProfessor As Integer, idUserProposta As Integer, user As String, ip As String) As DL54_Sinalizacao
-        Dim userId = BuildUserAndIp(user, ip)
-
         Using db = IdentDataConnection.DBFactory.OpenDbConnection
             '' não faz validação de existir processo ou sinalização... parte do principio que tal foi validado anteriormente!
             Dim sinalizacao = AddSinalizacaoEProcesso(db, idAluno, anoLetivo, Now, idProfessor, idUserProposta, Nothing, "", "", user, ip)
@@ -473,7 +471,7 @@ Partial Public Class DL54_Service
                     Continue For
                 End If
 
-                Dim l = processo.RTP.Respostas(DefaultQuestionarioRTP.GetIDPerguntaMedida(processoMedida.Id))
+                Dim l = processo.RTP.Respostas(medidaIdPergunta)
                 ' An empty answer list leaves the Fundamentacao that came from the client
                 ' untouched, but the key is still removed below.
                 If l.Any Then

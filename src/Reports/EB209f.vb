@@ -217,11 +217,10 @@ Namespace Reports
             ' 3 give 100000 + 20000 + 3 = 120003. Keys stay in this order only while the section
             ' order is below 10 and the question order is below 10000.
             Dim t = q.Seccoes.SelectMany(Function(s) s.Perguntas, Function(s, p) New With {.Titulo = q.Titulo, .seccaoQuestionario = s.Nome, .pergunta = p, .ordem = q.Ordem * 100000 + s.Ordem * 10000 + p.Ordem, .opcoes = p.OpcoesDeResposta, .tipoResposta = CInt(p.TipoDeResposta), .mostraTextoPergunta = p.MostrarTextoImpressoes})
-            Dim utilSrv As New GLOBAL_.UtilService
 
             ' This is an inner join, so unanswered questions and answers whose key matches no
             ' question are both dropped.
-            Dim x = (From re In r.Respostas Join p In t On re.Key Equals p.pergunta.ID
+            Return (From re In r.Respostas Join p In t On re.Key Equals p.pergunta.ID
                     Select New SubQuestionarios_Perguntas.Formula() With {
                            .SeccaoPergunta = p.seccaoQuestionario,
                            .Pergunta = If(p.mostraTextoPergunta, p.pergunta.Texto, ""),
@@ -233,34 +232,28 @@ Namespace Reports
                     }
              ).OrderBy(Function(y) y.Ordem).ToList()
 
-            Return x
-
         End Function
 
         Private Shared Function GetRespostas(resps As List(Of InovarDal.QuestionariosCommonObjects.QResposta)) As List(Of SubQuestionarios_Perguntas.Resposta)
             ' No answers gives an empty list, so the report never receives Nothing here.
             If Not resps.HasItems Then Return New List(Of SubQuestionarios_Perguntas.Resposta)
 
-            Dim x = (From r In resps
+            Return (From r In resps
                      Select New SubQuestionarios_Perguntas.Resposta() With {
                              .ValorTexto = r.ValorText,
                              .ValorTextoLivre = r.ValorTextoLivre
                      }).ToList()
-
-
-            Return x
         End Function
 
         Private Shared Function GetOpcoesResposta(opcoes As List(Of InovarDal.QuestionariosCommonObjects.QOpcaoResposta)) As List(Of SubQuestionarios_Perguntas.OpcaoResposta)
             ' No options gives an empty list rather than Nothing.
             If Not opcoes.HasItems Then Return New List(Of SubQuestionarios_Perguntas.OpcaoResposta)
 
-            Dim x = (From o In opcoes
+            Return (From o In opcoes
                      Select New SubQuestionarios_Perguntas.OpcaoResposta() With {
                              .Opcao = o.Valor,
                              .AceitaTextoLivre = o.AceitaTextoLivre
                      }).ToList()
-            Return x
         End Function
 
     End Class
