@@ -92,14 +92,14 @@ Public Class DL54_AcomodacoesAlunoLogService
                 ' the path starts with " - ".
                 Dim caminhoAcomodacao = nomeMedida & secao & " - " & s.Acomodacao.Descricao
 
-                For Each calph In s.AcomodacoesAlunosDisciplinas
+                For Each subMedidaAluno In s.AcomodacoesAlunosDisciplinas
                     ' Each student-discipline link becomes its own entry, carrying that link's
                     ' enrolment and discipline.
-                    Dim acalL As New DL54_AcomodacaoAlunoLog(calph.DadosAlunoDisciplina.AnoLetivo, calph.DadosAlunoDisciplina.AplicacaoOrigem,
-                                           calph.DadosAlunoDisciplina.IdTurma, calph.DadosAlunoDisciplina.IdAluno, calph.DadosAlunoDisciplina.IdMatricula,
-                                           calph.DadosAlunoDisciplina.Disciplina.Id, calph.DadosAlunoDisciplina.Disciplina.IdGrupo,
-                                           calph.DadosAlunoDisciplina.Disciplina.IdTipo, caminhoAcomodacao, calph.Deleted, userAndIp)
-                    logs.Add(acalL)
+                    Dim log As New DL54_AcomodacaoAlunoLog(subMedidaAluno.DadosAlunoDisciplina.AnoLetivo, subMedidaAluno.DadosAlunoDisciplina.AplicacaoOrigem,
+                                           subMedidaAluno.DadosAlunoDisciplina.IdTurma, subMedidaAluno.DadosAlunoDisciplina.IdAluno, subMedidaAluno.DadosAlunoDisciplina.IdMatricula,
+                                           subMedidaAluno.DadosAlunoDisciplina.Disciplina.Id, subMedidaAluno.DadosAlunoDisciplina.Disciplina.IdGrupo,
+                                           subMedidaAluno.DadosAlunoDisciplina.Disciplina.IdTipo, caminhoAcomodacao, subMedidaAluno.Deleted, userAndIp)
+                    logs.Add(log)
                 Next
             Next
         Next
@@ -132,15 +132,15 @@ Public Class DL54_AcomodacoesAlunoLogService
                 ' A named section ends in ":" plus a newline, so a path reads "Medida A - B -
                 ' Sec:" then " - Item" on the next line; an unnamed section adds nothing.
                 If Not String.IsNullOrWhiteSpace(secao) Then secao &= ":" & Environment.NewLine
-                For Each calph In s.OrderBy(Function(x) x.Acomodacao.Ordem)
-                    Dim caminhoAcomodacao = nomeMedida & secao & " - " & calph.Acomodacao.Descricao
+                For Each alunoAcomodacao In s.OrderBy(Function(x) x.Acomodacao.Ordem)
+                    Dim caminhoAcomodacao = nomeMedida & secao & " - " & alunoAcomodacao.Acomodacao.Descricao
                     ' Every entry in this overload takes enrolment and discipline from the single
                     ' dados passed in, not from the items.
-                    Dim acalL As New DL54_AcomodacaoAlunoLog(dados.AnoLetivo, dados.AplicacaoOrigem,
+                    Dim log As New DL54_AcomodacaoAlunoLog(dados.AnoLetivo, dados.AplicacaoOrigem,
                                                              dados.IdTurma, dados.IdAluno, dados.IdMatricula,
                                                              dados.Disciplina.Id, dados.Disciplina.IdGrupo, dados.Disciplina.IdTipo,
-                                                             caminhoAcomodacao, calph.Deleted, userAndIp)
-                    logs.Add(acalL)
+                                                             caminhoAcomodacao, alunoAcomodacao.Deleted, userAndIp)
+                    logs.Add(log)
                 Next
             Next
         Next

@@ -74,11 +74,11 @@ Partial Public Class DL54_AcomodacoesAlunoService
         ' the other groups hold.
         If first.AcomodacoesAlunosDisciplinas Is Nothing OrElse Not first.AcomodacoesAlunosDisciplinas.Any Then Return New DL54_ResultadoGravacaoAcomodacoes(DL54_TipoResultadoGravacaoAcomodacoes.Nenhum)
 
-        Dim bu As String = UtilService.BuildBySubSonic(user, ip, 250)
+        Dim userAndIp As String = UtilService.BuildBySubSonic(user, ip, 250)
 
         ' Saving comes before the process check because the check reads the student's sub-measures
         ' from the database, not from toSave.
-        SaveAndLogAcomodacoesAluno(toSave, bu)
+        SaveAndLogAcomodacoesAluno(toSave, userAndIp)
 
         Dim dados = first.AcomodacoesAlunosDisciplinas.FirstOrDefault.DadosAlunoDisciplina
 
@@ -90,8 +90,8 @@ Partial Public Class DL54_AcomodacoesAlunoService
 
         ' SaveAndLogAcomodacoesAluno handles an empty or null toSave itself. The checks below only
         ' guard the read of the first sub-measure, which may sit in any group.
-        Dim bu As String = UtilService.BuildBySubSonic(user, ip, 250)
-        SaveAndLogAcomodacoesAluno(toSave, bu)
+        Dim userAndIp As String = UtilService.BuildBySubSonic(user, ip, 250)
+        SaveAndLogAcomodacoesAluno(toSave, userAndIp)
         If toSave Is Nothing OrElse Not toSave.Any Then Return
         Dim first = toSave.SelectMany(Function(x) x.AcomodacoesAlunosDisciplinas).FirstOrDefault
         If first Is Nothing Then Return
@@ -142,15 +142,15 @@ Partial Public Class DL54_AcomodacoesAlunoService
                     ' This flag is True when more than one process shares the signal, so the
                     ' signal is considered for deletion only when this process is the only one
                     ' under it.
-                    Dim singleProcesso = db.Count(Of DL54_Processo)(Function(x) x.IdSinalizacao = idSinalizacao) > 1
+                    Dim variosProcessos = db.Count(Of DL54_Processo)(Function(x) x.IdSinalizacao = idSinalizacao) > 1
 
-                    If Not singleProcesso Then
+                    If Not variosProcessos Then
                         ' True when the process has no measures at all. This branch does not
                         ' remove existing process measures, so any measure still linked keeps the
                         ' signal and process.
-                        Dim medidaProcesso = db.Count(Of DL54_ProcessoMedidas)(Function(x) x.IdProcesso = idProcesso) = 0
+                        Dim semMedidas = db.Count(Of DL54_ProcessoMedidas)(Function(x) x.IdProcesso = idProcesso) = 0
 
-                        If medidaProcesso Then
+                        If semMedidas Then
                             ' The signal is deleted only when the student has no sub-measures left
                             ' for the year, the process is alone under its signal and it has no
                             ' measures. The result carries the deleted signal id.
@@ -351,7 +351,7 @@ Partial Public Class DL54_AcomodacoesAlunoService
 
                 Dim nomesProfessores As String = String.Join(",", nomes.ToArray)
                 Dim oldest = d.Min(Function(x) x.Data)
-                Dim lastest = first.Data
+                Dim latest = first.Data
                 ' Counts distinct sub-measures. For example, rows for sub-measures 3, 3 and 7 give
                 ' 2.
                 Dim totalTipos As Integer = d.Select(Function(x) x.IdAcomodacao).Distinct.Count
@@ -365,7 +365,7 @@ Partial Public Class DL54_AcomodacoesAlunoService
                     idsMedidasAlunasAcomodacao.Add(mHash(s.IdAcomodacao))
                 Next
 
-                Dim ac = New DL54_AlunoAcomodacoesDisciplina(disciplina, nomesProfessores, oldest, lastest, totalTipos, idsMedidasAlunasAcomodacao.ToList)
+                Dim ac = New DL54_AlunoAcomodacoesDisciplina(disciplina, nomesProfessores, oldest, latest, totalTipos, idsMedidasAlunasAcomodacao.ToList)
 
                 toReturn.Add(ac)
 
@@ -626,9 +626,9 @@ Partial Public Class DL54_AcomodacoesAlunoService
 
                 Dim idsAlunos As List(Of Integer) = disciplina.Select(Function(x) x.IdAluno).Distinct.ToList
 
-                Dim ainda = New DL54_DisciplinaIdsAlunos(disciplina.Key.IdDisciplina, disciplina.Key.IdGrupo, disciplina.Key.IdTipoDisciplina, idsAlunos)
+                Dim disciplinaAlunos = New DL54_DisciplinaIdsAlunos(disciplina.Key.IdDisciplina, disciplina.Key.IdGrupo, disciplina.Key.IdTipoDisciplina, idsAlunos)
 
-                am.DisciplinaAlunos.Add(ainda)
+                am.DisciplinaAlunos.Add(disciplinaAlunos)
 
             Next
 

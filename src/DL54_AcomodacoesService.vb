@@ -52,16 +52,16 @@ Partial Public Class DL54_AcomodacoesService
         If ac Is Nothing OrElse Not ac.Any Then Return toReturn
         Dim cat = LoadCategoriasByIds(db, (From a In ac Select a.IdCategoria Distinct))
         Dim dicCat = cat.ToLookup(Function(x) x.Id)
-        Dim ciclol As DL54_Categoria
+        Dim categoria As DL54_Categoria
         For Each x In ac
             ' A sub-measure whose category is not found is dropped from the result, not raised as
             ' an error. A Lookup returns an empty sequence for a missing key.
-            ciclol = dicCat(x.IdCategoria).FirstOrDefault()
-            If ciclol Is Nothing Then
+            categoria = dicCat(x.IdCategoria).FirstOrDefault()
+            If categoria Is Nothing Then
                 Continue For
             End If
-            Dim dl54 As New DL54_Medida(x.Id, x.Descricao, ciclol, x.Oficial, x.Ativa, x.Ordem, 0, x.AnoLetivo, x.IdMedida, x.DisponivelDocentes)
-            toReturn.Add(dl54)
+            Dim medida As New DL54_Medida(x.Id, x.Descricao, categoria, x.Oficial, x.Ativa, x.Ordem, 0, x.AnoLetivo, x.IdMedida, x.DisponivelDocentes)
+            toReturn.Add(medida)
         Next
 
         Return toReturn
@@ -170,9 +170,9 @@ Partial Public Class DL54_AcomodacoesService
 #Region "Load/save submedidas categorias"
 
     Public Shared Function LoadCategorias(anoLetivo As Integer, idMedida As Integer) As List(Of DL54_Categoria)
-        Dim cidades As List(Of DL54_AcomodacaoCategoria) = IdentDataConnection.Select(Of DL54_AcomodacaoCategoria)(Function(x) x.AnoLetivo = anoLetivo AndAlso x.IdMedida = idMedida)
+        Dim categorias As List(Of DL54_AcomodacaoCategoria) = IdentDataConnection.Select(Of DL54_AcomodacaoCategoria)(Function(x) x.AnoLetivo = anoLetivo AndAlso x.IdMedida = idMedida)
 
-        Return ConvertToCategorias(cidades)
+        Return ConvertToCategorias(categorias)
 
     End Function
 
@@ -318,7 +318,7 @@ Partial Public Class DL54_AcomodacoesService
 
         ' Maps each source-year measure id to its target-year id. Only keys in this map are
         ' copied.
-        Dim matchesIdsDimsOriginalNovo = DL54_MedidasService.GetIdsMedidasFromTo(anoLetivoTo, cis.Select(Function(x) x.IdMedida))
+        Dim matchesIdsMedidasOriginalNovo = DL54_MedidasService.GetIdsMedidasFromTo(anoLetivoTo, cis.Select(Function(x) x.IdMedida))
 
         Using db = DBFactory.OpenDbConnection()
             ' Old sub-measures of the source year are grouped by category id, so each copied
@@ -343,11 +343,11 @@ Partial Public Class DL54_AcomodacoesService
                         Dim currentAcoms = currentAcomodacoesNaoAgrup(newOrm.Id)
                         ' Categories whose measure has no counterpart in the target year are
                         ' skipped, along with all their sub-measures.
-                        If Not matchesIdsDimsOriginalNovo.ContainsKey(newOrm.IdMedida) Then
+                        If Not matchesIdsMedidasOriginalNovo.ContainsKey(newOrm.IdMedida) Then
                             'Se não existir a dimensao nao passa
                             Continue For
                         End If
-                        Dim idMedidaNext = matchesIdsDimsOriginalNovo(newOrm.IdMedida)
+                        Dim idMedidaNext = matchesIdsMedidasOriginalNovo(newOrm.IdMedida)
 
                         'Como está pode não existir 
                         Dim existent As DL54_AcomodacaoCategoria = dicACategs(NormalizeString(newOrm.Descricao)).FirstOrDefault(Function(x) x.IdMedida = idMedidaNext)
@@ -364,10 +364,10 @@ Partial Public Class DL54_AcomodacoesService
 
                             ' Sub-measures are matched only within the matched target category,
                             ' again by normalized description.
-                            Dim dicCriter = dicAcom(existent.Id).ToLookup(Function(x) NormalizeString(x.Descricao))
+                            Dim dicAcomExistentes = dicAcom(existent.Id).ToLookup(Function(x) NormalizeString(x.Descricao))
 
                             For Each subIt In currentAcoms
-                                Dim matchId = dicCriter(NormalizeString(subIt.Descricao)).FirstOrDefault()
+                                Dim matchId = dicAcomExistentes(NormalizeString(subIt.Descricao)).FirstOrDefault()
                                 If matchId IsNot Nothing Then
                                     matchId.Ativa = subIt.Ativa
 
@@ -405,15 +405,15 @@ Partial Public Class DL54_AcomodacoesService
                         db.Save(newOrm, userAndIp)
                         ' Children must be saved after the category, because they read newOrm.Id
                         ' once the category has been saved.
-                        For Each CurrentCriterios In currentAcoms
-                            CurrentCriterios.IdCategoria = newOrm.Id
+                        For Each currentAcom In currentAcoms
+                            currentAcom.IdCategoria = newOrm.Id
 
-                            CurrentCriterios.Id = 0     'Algum descartavel
-                            CurrentCriterios.AnoLetivo = anoLetivoTo 'Se estamos a criar nesta altura 
-                            CurrentCriterios.ModifiedBy = ""
-                            CurrentCriterios.ModifiedOn = Nothing
-                            CurrentCriterios.IdMedida = idMedidaNext
-                            db.Save(CurrentCriterios, userAndIp)
+                            currentAcom.Id = 0     'Algum descartavel
+                            currentAcom.AnoLetivo = anoLetivoTo 'Se estamos a criar nesta altura 
+                            currentAcom.ModifiedBy = ""
+                            currentAcom.ModifiedOn = Nothing
+                            currentAcom.IdMedida = idMedidaNext
+                            db.Save(currentAcom, userAndIp)
                         Next
 
                     Next
@@ -452,7 +452,7 @@ Partial Public Class DL54_AcomodacoesService
         Dim dicAcomodacao As New Dictionary(Of Integer, DL54_Acomodacao)
         If Not current.Any Then Return dicAcomodacao
 
-        Dim matchesIdsDimsOriginalNovo = DL54_MedidasService.GetIdsMedidasFromTo(anoLetivoTo, current.Select(Function(x) x.IdMedida))
+        Dim matchesIdsMedidasOriginalNovo = DL54_MedidasService.GetIdsMedidasFromTo(anoLetivoTo, current.Select(Function(x) x.IdMedida))
 
         Dim currentlookupcategsold As ILookup(Of Integer, DL54_Acomodacao)
         Dim currentlookupcategsNew As ILookup(Of Integer, DL54_Acomodacao)
@@ -472,12 +472,12 @@ Partial Public Class DL54_AcomodacoesService
         For Each item In current.GroupBy(Function(x) x.IdMedida)
             'Só se a medida correspondente existir para o outro ano
             'Levamos as alterações respetivas
-            If Not matchesIdsDimsOriginalNovo.ContainsKey(item.Key) Then Continue For
+            If Not matchesIdsMedidasOriginalNovo.ContainsKey(item.Key) Then Continue For
 
-            Dim idDimOnNewYear As Integer = matchesIdsDimsOriginalNovo(item.Key)
+            Dim idMedidaOnNewYear As Integer = matchesIdsMedidasOriginalNovo(item.Key)
             ' Categories are looked up only under the mapped measure, so equal descriptions under
             ' other measures are not matched.
-            Dim currentlookupcategs = dicAll(idDimOnNewYear).ToLookup(Function(x) NormalizeString(x.Descricao))
+            Dim currentlookupcategs = dicAll(idMedidaOnNewYear).ToLookup(Function(x) NormalizeString(x.Descricao))
             For Each toCopy In item    'Todas as submedidas correspondentes no ano dado e seletas submedidas
                 Dim existing = currentlookupcategs(NormalizeString(toCopy.Descricao)).FirstOrDefault()
                 If existing IsNot Nothing Then

@@ -58,8 +58,8 @@ Public Class DL54_ConfigLogService
     End Sub
     Private Shared Sub EMAEI_DatasAlteradas(nomeUtilizador As String, coordenador As Boolean, inicioOld As Date, termoOld As Date, inicioNew As Date, termoNew As Date, anoLetivo As Integer, user As String, ip As String)
         Dim str As String = "Alteradas as datas do {0} '{1}' de '{2} a {3}' para '{4} a {5}'"
-        Dim descrition = String.Format(str, GetDescricaoElementoEMAEI(coordenador), nomeUtilizador, inicioOld.To_ddmmyyyy_ZeroPadded, termoOld.To_ddmmyyyy_ZeroPadded, inicioNew.To_ddmmyyyy_ZeroPadded, termoNew.To_ddmmyyyy_ZeroPadded)
-        SaveLog(anoLetivo, LogTipo.EMAEI, descrition, user, ip)
+        Dim descricao = String.Format(str, GetDescricaoElementoEMAEI(coordenador), nomeUtilizador, inicioOld.To_ddmmyyyy_ZeroPadded, termoOld.To_ddmmyyyy_ZeroPadded, inicioNew.To_ddmmyyyy_ZeroPadded, termoNew.To_ddmmyyyy_ZeroPadded)
+        SaveLog(anoLetivo, LogTipo.EMAEI, descricao, user, ip)
     End Sub
     ''' <summary>
     ''' This must run before the save, because it compares against the stored row. Only additions

@@ -38,21 +38,21 @@ Public Class DL54_FundamentacaoProfessorService
 
     Public Shared Sub Save(dados As DadosAlunoDisciplina, fundamentacao As String, estrategias As String, idProfessor As Int32, user As String, ip As String)
 
-        Dim db As IdentOrmModel.DL54_FundamentacaoAlunoDisciplina = GetFromDBByAlunoDisciplina(dados)
+        Dim registo As IdentOrmModel.DL54_FundamentacaoAlunoDisciplina = GetFromDBByAlunoDisciplina(dados)
 
-        If db Is Nothing Then
+        If registo Is Nothing Then
             ' A new record starts with Id 0. The teacher, class and key fields are set only here,
             ' so a later save by another teacher keeps the original IdProfessor and IdTurma.
-            db = New IdentOrmModel.DL54_FundamentacaoAlunoDisciplina(0, dados.IdAluno, dados.AnoLetivo, dados.IdTurma, dados.AplicacaoOrigem, dados.IdMatricula, dados.Disciplina.Id, dados.Disciplina.IdGrupo, dados.Disciplina.IdTipo, idProfessor, fundamentacao, estrategias)
+            registo = New IdentOrmModel.DL54_FundamentacaoAlunoDisciplina(0, dados.IdAluno, dados.AnoLetivo, dados.IdTurma, dados.AplicacaoOrigem, dados.IdMatricula, dados.Disciplina.Id, dados.Disciplina.IdGrupo, dados.Disciplina.IdTipo, idProfessor, fundamentacao, estrategias)
         Else
             ' An existing record only has its two texts overwritten, even with empty or Nothing
             ' values.
-            db.Fundamentacao = fundamentacao
-            db.EstrategiasDificuldades = estrategias
+            registo.Fundamentacao = fundamentacao
+            registo.EstrategiasDificuldades = estrategias
         End If
 
         ' The user and IP are passed to the save for auditing.
-        IdentDataConnection.Save(db, DL54_Service.BuildUserAndIp(user, ip))
+        IdentDataConnection.Save(registo, DL54_Service.BuildUserAndIp(user, ip))
 
     End Sub
 

@@ -98,9 +98,9 @@ Partial Public Class DL54_ImportService
             result.Medidas = medidasNovas
 
             If item.ImportarSubMedidas Then
-                Dim dicL = dicTurmasAlunosFrom.Try(idAlunoFrom)
-                Dim dicT = dicTurmasAlunosTo.Try(idAlunoFrom)
-                DL54_ImportService.SetSubMedidasAndFundamentacoes(result, toAnoLetivo, dicL, dicT, dicSubMedidasToIdByKey)
+                Dim turmaAlunoFrom = dicTurmasAlunosFrom.Try(idAlunoFrom)
+                Dim turmaAlunoTo = dicTurmasAlunosTo.Try(idAlunoFrom)
+                DL54_ImportService.SetSubMedidasAndFundamentacoes(result, toAnoLetivo, turmaAlunoFrom, turmaAlunoTo, dicSubMedidasToIdByKey)
             End If
 
             ' Source ids are cleared so the saved records are not tied to the source process.

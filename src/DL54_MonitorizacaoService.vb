@@ -52,8 +52,8 @@ Public Class DL54_MonitorizacaoService
                     Continue For
                 End If
             Else
-                Dim tup = dicTurmas(processo.IdAluno)
-                d = tup.DadosTurma
+                Dim turmaAluno = dicTurmas(processo.IdAluno)
+                d = turmaAluno.DadosTurma
             End If
 
             Dim tupAluno = dicAlunos(processo.IdAluno)

@@ -74,7 +74,7 @@ Class DL54_NotificationService
                         Dim primeira As DL54_Notificacao = g2.First()
 
                         'AO dicionario dos utilizadores da sinalizacao juntar o idUtilizador dos DT apenas da turma da primeira notificacao..
-                        Dim id As New List(Of Integer)(listIdsUsers)
+                        Dim destinatarios As New List(Of Integer)(listIdsUsers)
 
                         ' The director comes from the first notification only, which is enough
                         ' because every item in this group shares class and application. The
@@ -85,7 +85,7 @@ Class DL54_NotificationService
                         ' With no director user, only the coordinator (if any) receives the
                         ' message.
                         If (idUser > 0) Then
-                            id.Add(idUser)
+                            destinatarios.Add(idUser)
                         End If
 
                         'NOTIFICAR DTT da turma
@@ -99,7 +99,7 @@ Class DL54_NotificationService
                             Dim eMsg As New MensagensService()
                             ' One message per student, sent to the coordinator and this class's
                             ' director.
-                            eMsg.EnviaMensagemByInovar(id, tituloMsg, msgDt)
+                            eMsg.EnviaMensagemByInovar(destinatarios, tituloMsg, msgDt)
                         Next
 
                     Next
@@ -162,9 +162,9 @@ Class DL54_NotificationService
         ' already include them, adding more sends nothing.
         If (existentes IsNot Nothing AndAlso existentes.Any()) Then
 
-            Dim edp As DL54_EstadoMedidas = DL54_MedidasService.GetTiposCategoriasByIdsMedidas(existentes.Select(Function(x) x.IdMedida).Distinct())
+            Dim estadoExistentes As DL54_EstadoMedidas = DL54_MedidasService.GetTiposCategoriasByIdsMedidas(existentes.Select(Function(x) x.IdMedida).Distinct())
 
-            If (edp.TemSelectivasOuAdicionais) Then
+            If (estadoExistentes.TemSelectivasOuAdicionais) Then
                 Return
             End If
         End If

@@ -168,7 +168,7 @@ Public Class DL54_ProcessoLogService
         Dim msgs As New List(Of String)
         Dim idsMedidas As IEnumerable(Of Integer), idsPropostas As New List(Of Integer), idsPropostasRemovidas As New List(Of Integer),
             idsDecisoes As New List(Of Integer), idsDecisoesRemovidas As New List(Of Integer)
-        Dim msgsFundamentacoes As New List(Of Integer)
+        Dim idsFundamentacoes As New List(Of Integer)
 
         'medidas que deixaram de existir no processo
         For Each mRemovida In medidasOriginal.Where(Function(x As DL54_ProcessoMedidas) medidasAlteradas.Any(Function(z As DL54_ProcessoMedidas) x.IdMedida = z.IdMedida) = False)
@@ -196,7 +196,7 @@ Public Class DL54_ProcessoLogService
                 ElseIf mOriginal.Decidida AndAlso mNew.Decidida = False Then
                     idsDecisoesRemovidas.Add(idMedida)
                 ElseIf Trim(mNew.Fundamentacao) <> Trim(mOriginal.Fundamentacao) Then
-                    msgsFundamentacoes.Add(idMedida)
+                    idsFundamentacoes.Add(idMedida)
                 End If
                 'povoar as listas para adicionar/remover medidas alteradas
                 If mNew.Proposta AndAlso mOriginal.Proposta = False Then
@@ -209,7 +209,7 @@ Public Class DL54_ProcessoLogService
             End If
         Next
         ' Union removes repeated ids, so each measure name is fetched once in a single lookup.
-        idsMedidas = idsPropostas.Union(idsPropostasRemovidas).Union(idsDecisoes).Union(idsDecisoesRemovidas).Union(msgsFundamentacoes)
+        idsMedidas = idsPropostas.Union(idsPropostasRemovidas).Union(idsDecisoes).Union(idsDecisoesRemovidas).Union(idsFundamentacoes)
 
         If idsMedidas.Any = False Then
             Return
@@ -225,10 +225,10 @@ Public Class DL54_ProcessoLogService
         ' changed.
         SaveLogs(processo, msgs, user, ip)
 
-        If msgsFundamentacoes.Any Then
+        If idsFundamentacoes.Any Then
             ' Ids with no name in medidasBD become empty strings, leaving blank slots between the
             ' ";" separators.
-            Dim sFundamentacoes = "Alterado RTP: " & String.Join(";", msgsFundamentacoes.Select(Function(x As Integer) If(medidasBD.ContainsKey(x), medidasBD(x), "")))
+            Dim sFundamentacoes = "Alterado RTP: " & String.Join(";", idsFundamentacoes.Select(Function(x As Integer) If(medidasBD.ContainsKey(x), medidasBD(x), "")))
             ' RTP justification changes go into their own entry, separate from the measure lists.
             SaveLog(processo, sFundamentacoes, user, ip)
         End If
@@ -405,9 +405,9 @@ Public Class DL54_ProcessoLogService
 
         Dim userip As String = DL54_Service.BuildUserAndIp(user, ip)
 
-        Dim ll = (From l In logs
+        Dim registos = (From l In logs
                 Select New DL54_ProcessoLog(proc.AnoLetivo, proc.IdAluno, proc.IdSinalizacao, proc.Id, l, userip)).ToArray()
-        IdentDataConnection.Insert(Of DL54_ProcessoLog)(ll)
+        IdentDataConnection.Insert(Of DL54_ProcessoLog)(registos)
     End Sub
 
 

@@ -68,29 +68,29 @@ Partial Public Class DL54_Service
         ' active process, and False is returned with nothing changed.
         Dim idProcesso = IdentDataConnection.GetScalar(Of DL54_Processo, Integer)(Function(x) x.Id, Function(w) w.IdSinalizacao = idSinalizacao AndAlso w.Ativo)
         If idProcesso <= 0 Then Return False
-        Dim rehcrProcesso = DL54_DadosProcessoHelperService.GetDadosProcesso(idProcesso, True, True, True)
+        Dim dadosProcesso = DL54_DadosProcessoHelperService.GetDadosProcesso(idProcesso, True, True, True)
         ' Both the process and its referral must load, otherwise nothing is saved and False is
         ' returned.
-        If rehcrProcesso.Processo Is Nothing OrElse rehcrProcesso.Sinalizacao Is Nothing Then Return False
+        If dadosProcesso.Processo Is Nothing OrElse dadosProcesso.Sinalizacao Is Nothing Then Return False
         'resetar os ids de todo o processo
 
-        rehcrProcesso.ResetAllIds()
+        dadosProcesso.ResetAllIds()
 
         ' The copy is made active with homologation and the EE opinion cleared. GetEstadoProcesso
         ' then yields Submetido for it until a new opinion or homologation is recorded.
-        rehcrProcesso.Processo.Ativo = True
-        rehcrProcesso.Processo.Homologacao = Nothing
-        rehcrProcesso.Processo.RTPAprovadoPorEE = Nothing
-        rehcrProcesso.Processo.RTPAprovadoPorEEData = Nothing
+        dadosProcesso.Processo.Ativo = True
+        dadosProcesso.Processo.Homologacao = Nothing
+        dadosProcesso.Processo.RTPAprovadoPorEE = Nothing
+        dadosProcesso.Processo.RTPAprovadoPorEEData = Nothing
 
         'no processo de revisao, limpar as datas associadas ao parecer do EE.... reset do processo para ficar pronto para ser enviado de novo para o EE...
-        For Each questionario In rehcrProcesso.Questionarios
+        For Each questionario In dadosProcesso.Questionarios
             ' Questionnaire dates are cleared so the copy can be sent to the EE again.
             questionario.Data = Nothing
         Next
         'Note: Como as medidas selectivas NÃO vão herdadas para a revisao, no processo de revisao não gera notificação das medidas selectivas.
 
-        Dim result = DL54_DadosProcessoHelperService.TrySaveDadosProcesso(rehcrProcesso, False, user, ip)
+        Dim result = DL54_DadosProcessoHelperService.TrySaveDadosProcesso(dadosProcesso, False, user, ip)
 
         ' The old process is deactivated only after the copy saved. If the save fails, the old
         ' process stays active, nothing is logged and False is returned.
@@ -103,8 +103,8 @@ Partial Public Class DL54_Service
             ' DeleteRevisao can reactivate it later.
             IdentDataConnection.UpdateOnly(processoParaInativar, Function(x) New With {x.Ativo, x.ModifiedBy, x.ModifiedOn}, Function(z) z.Id = idProcesso)
 
-            Dim p = rehcrProcesso.Processo
-            DL54_ProcessoLogService.RevisaoCriada(rehcrProcesso.Processo.CreatedOn, p.AnoLetivo, p.IdAluno, idSinalizacao, p.Id, user, ip)
+            Dim p = dadosProcesso.Processo
+            DL54_ProcessoLogService.RevisaoCriada(dadosProcesso.Processo.CreatedOn, p.AnoLetivo, p.IdAluno, idSinalizacao, p.Id, user, ip)
         End If
 
         Return result
@@ -321,17 +321,17 @@ Partial Public Class DL54_Service
                                                    idsMedidasAdicionar As List(Of Integer), fundamentacao As String, estrategias As String, _
                                                    user As String, ip As String) As IdentOrmModel.DL54_Sinalizacao
 
-        Dim userId = BuildUserAndIp(user, ip)
+        Dim userAndIp = BuildUserAndIp(user, ip)
 
         Dim sinalizacao As New IdentOrmModel.DL54_Sinalizacao(0, idAluno, anoLetivo, dataSinalizacao, idProfessorProposta, idUser)
         ' The referral must be saved first so its Id exists for the process row.
-        db.Save(sinalizacao, userId)
+        db.Save(sinalizacao, userAndIp)
 
         Dim processo As New DL54_Processo(0, sinalizacao.Id, idAluno, anoLetivo, True)
         processo.Fundamentacao = fundamentacao
         processo.EstrategiasDificuldades = estrategias
         ' The first process of a referral is created active.
-        db.Save(processo, userId)
+        db.Save(processo, userAndIp)
 
         ' The initial measures are saved as proposed, not decided. Duplicate ids are collapsed by
         ' Distinct, and the log flag records whether any were given.
@@ -339,7 +339,7 @@ Partial Public Class DL54_Service
 
         If medidasIniciaisJaValidadas Then
             For Each idMedida In idsMedidasAdicionar.Distinct
-                AddMedidaProcesso(db, processo.Id, idMedida, True, False, userId)
+                AddMedidaProcesso(db, processo.Id, idMedida, True, False, userAndIp)
             Next
         End If
 

@@ -66,15 +66,15 @@ Namespace Reports
             ' at all.
             If onlyIfAprovadoEE AndAlso Not p.IsAprovadoEE Then Return rr
 
-            Dim nivel As Integer = p.Sinalizacao.AnoLetivo
+            Dim anoLetivo As Integer = p.Sinalizacao.AnoLetivo
             ' Builds the school-year label from the start year, e.g. 2023 gives "2023/24".
-            Dim anoLetivo = "{0}/{1}".FormatWith(nivel, CStr(nivel + 1).Substring(2))
+            Dim anoLetivoTexto = "{0}/{1}".FormatWith(anoLetivo, CStr(anoLetivo + 1).Substring(2))
 
             ' This one name fills both NomeDiretor and NomePresidenteCP on every report.
             Dim diretor As String = New GLOBAL_.EscolaService().TryGetDadosEscola(1).NomeOrgaoGestao
             ' The RTP type and "EB209f" ID set here are replaced inside the loop. Only the year,
             ' head name and font size carry over to each report.
-            Dim conf As New MyData(EB209_RTP_PEI_PIT.Relatorio.RTP, "EB209f", nivel, anoLetivo, diretor, 8)
+            Dim conf As New MyData(EB209_RTP_PEI_PIT.Relatorio.RTP, "EB209f", anoLetivo, anoLetivoTexto, diretor, 8)
 
             ' Keys become the report ID printed on each report, and values select which report is
             ' built. The book takes the reports in the order this dictionary is enumerated.
@@ -102,7 +102,7 @@ Namespace Reports
             ' A report is built only when the process has that part (TemRTP, TemPEI, TemPIT).
             ' Otherwise the result is Nothing.
             If conf.Tipo = EB209_RTP_PEI_PIT.Relatorio.RTP AndAlso processo.TemRTP Then
-                resp = GetReportRPT(conf, processo)
+                resp = GetReportRTP(conf, processo)
             ElseIf conf.Tipo = EB209_RTP_PEI_PIT.Relatorio.PEI AndAlso processo.TemPEI Then
                 resp = GetReportPEI(conf, processo)
             ElseIf conf.Tipo = EB209_RTP_PEI_PIT.Relatorio.PIT AndAlso processo.TemPIT Then
@@ -119,7 +119,7 @@ Namespace Reports
         End Function
 
 
-        Private Shared Function GetReportRPT(conf As MyData, processo As DL54_ProcessoCompleto) As Relatorios.Alunos.EB209_RTP_PEI_PIT
+        Private Shared Function GetReportRTP(conf As MyData, processo As DL54_ProcessoCompleto) As Relatorios.Alunos.EB209_RTP_PEI_PIT
             Dim x = DL54_QuestionarioService.GetQuestionarioRTP(processo)
             Return GetReport(conf, EB209_RTP_PEI_PIT.Relatorio.RTP, processo, x, processo.RTP)
         End Function
