@@ -1,6 +1,6 @@
 Imports InovarServices
 
-''' <summary>J1–J4 and J12: the year's measures, sections and sub-measures, its set-up, its log, and the validation of measures.</summary>
+''' <summary>The year's measures, sections and sub-measures, its set-up, its log, and the validation of measures.</summary>
 Public Class ConfiguracaoTests
 
     Public Sub New()
@@ -28,7 +28,7 @@ Public Class ConfiguracaoTests
         Return DL54_ConfigLogService.GetLogs(ano).Select(Function(l) l.Descricao).ToList()
     End Function
 
-#Region "J1 measures"
+#Region "Measures"
 
     <Fact>
     Public Sub Medidas_CriaRenomeiaListaEApaga()
@@ -98,7 +98,7 @@ Public Class ConfiguracaoTests
 
 #End Region
 
-#Region "J2 sections and sub-measures"
+#Region "Sections and sub-measures"
 
     <Fact>
     Public Sub SubMedidas_GuardaListaEAtivarSubMedidaAtivaSeccao()
@@ -169,7 +169,7 @@ Public Class ConfiguracaoTests
 
 #End Region
 
-#Region "J3 year set-up, J4 log"
+#Region "Year set-up and log"
 
     <Fact>
     Public Sub Config_RecuperarPredefinidasUmaSoVez()
@@ -254,7 +254,7 @@ Public Class ConfiguracaoTests
 
 #End Region
 
-#Region "J12 validation"
+#Region "Validation"
 
     Private Shared Function PM(idMedida As Integer, categoria As DL54_Medida_Categoria, proposta As Boolean, decidida As Boolean) As DL54_ProcessoMedidas
         Return New DL54_ProcessoMedidas(0, 1, proposta, decidida, idMedida, categoria.Id, "", 1, "")

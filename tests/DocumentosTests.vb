@@ -3,7 +3,7 @@ Imports InovarDal.QuestionariosCommonObjects
 Imports InovarServices
 Imports DL54.Reports
 
-''' <summary>J20: the RTP, PEI and PIT questionnaires of a process; J21: its documents (EB209f/g/h).</summary>
+''' <summary>The RTP, PEI and PIT questionnaires of a process, and its documents (EB209f/g/h).</summary>
 Public Class DocumentosTests
 
     Public Sub New()

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-''' <summary>J5: the EMAEI team; and the notices of J6 to the class director and the EMAEI coordinator.</summary>
+''' <summary>The EMAEI team, and the notices of a new referral to the class director and the EMAEI coordinator.</summary>
 Public Class EquipaEMAEITests
 
     Private Shared ReadOnly Ini2023 As New Date(2023, 9, 1)

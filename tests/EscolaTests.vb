@@ -1,6 +1,6 @@
 Imports InovarMais.Core.Shared
 
-''' <summary>J16 school data per application, J18 monitoring, J23 global syntheses: one regular school
+''' <summary>School data per application, monitoring and global syntheses: one regular school
 ''' (classes A and B of 2024) and one vocational class (TP1), students 1-7, decided measures per process.</summary>
 Public Class EscolaTests
 
@@ -44,10 +44,10 @@ Public Class EscolaTests
         TestDb.Exec(ESCOLA)
     End Sub
 
-#Region "J16 school data per application"
+#Region "School data per application"
 
     <Fact>
-    Public Sub J16_Regular_AlunosDisciplinasETurmaDoAluno()
+    Public Sub Regular_AlunosDisciplinasETurmaDoAluno()
         ' Carla (transferred) and Filipe (annulled) are not enrolled; the list is sorted by name.
         Dim alunos = DL54_Service_PorAplicacao.GetAlunosTurma(AppItem.INTERNET, 10)
         Assert.Equal({"Ana", "Bruno"}, alunos.Select(Function(a) a.Nome))
@@ -70,7 +70,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J16_Profissional_AlunosDisciplinasETurmaDoAluno()
+    Public Sub Profissional_AlunosDisciplinasETurmaDoAluno()
         Dim alunos = DL54_Service_PorAplicacao.GetAlunosTurma(AppItem.Profissional, 20)
         Assert.Equal({"Duarte", "Eva"}, alunos.Select(Function(a) a.Nome))
         Assert.Equal({510, 511}, alunos.Select(Function(a) a.IdMatricula))
@@ -87,7 +87,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J16_DisciplinasDoProfessor_SoOfertasAtivas()
+    Public Sub DisciplinasDoProfessor_SoOfertasAtivas()
         ' Teacher 60's Portuguese offer is inactive; teacher 80 teaches both vocational subjects.
         Assert.Equal({100}, DL54_Service_PorAplicacao.GetDisciplinasProfessorActivo(AppItem.INTERNET, 60, 10).Select(Function(d) d.Id))
         Dim prof = DL54_Service_PorAplicacao.GetDisciplinasProfessorActivo(AppItem.Profissional, 80, 20).OrderBy(Function(d) d.Id).ToList()
@@ -97,7 +97,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J16_AlunosDaDisciplina_SemLinhasAnuladas()
+    Public Sub AlunosDaDisciplina_SemLinhasAnuladas()
         ' Bruno's Portuguese line is annulled (situation 5); the shift filter keeps only its offer.
         Assert.Equal({"Ana"}, DL54_Service_PorAplicacao.GetAlunosTurmaDisciplina(AppItem.INTERNET, 10, 101, 0, 0, Nothing).Select(Function(a) a.Nome))
         Assert.Equal({"Ana", "Bruno", "Carla"}, DL54_Service_PorAplicacao.GetAlunosTurmaDisciplina(AppItem.INTERNET, 10, 100, 0, 0, New List(Of Integer) From {400}).Select(Function(a) a.Nome))
@@ -111,7 +111,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J16_DisciplinasDoAlunoMatriculado()
+    Public Sub DisciplinasDoAlunoMatriculado()
         Dim ana = DL54_Service_PorAplicacao.GetDisciplinasAlunoMatriculado(AppItem.INTERNET, 500)
         Assert.Equal({"Matemática", "Português", "Francês (Opção A)"}, ana.Select(Function(d) d.NomeExtenso))
         Assert.Equal({"Matemática"}, DL54_Service_PorAplicacao.GetDisciplinasAlunoMatriculado(AppItem.INTERNET, 501).Select(Function(d) d.NomeExtenso))
@@ -126,7 +126,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J16_NomesDisciplinasETurmasDasSubMedidas()
+    Public Sub NomesDisciplinasETurmasDasSubMedidas()
         Dim discips As New List(Of DL54_Disciplina) From {New DL54_Disciplina(100, 0, 0), New DL54_Disciplina(100, 1, 0), New DL54_Disciplina(999, 0, 0)}
         Dim comNome = DL54_Service_PorAplicacao.GetDisciplinasComNome(AppItem.INTERNET, discips)
         Assert.Equal({"Matemática", "N/A"}, comNome.Select(Function(d) d.NomeExtenso))
@@ -143,10 +143,10 @@ Public Class EscolaTests
 
 #End Region
 
-#Region "J18 monitoring"
+#Region "Monitoring"
 
     <Fact>
-    Public Sub J18_Monitorizacao_UmaLinhaPorProcessoAtivo()
+    Public Sub Monitorizacao_UmaLinhaPorProcessoAtivo()
         TestDb.Exec(PROCESSOS)
         Dim registos = DL54_MonitorizacaoService.GetRegistosMonitorizacao(ANO, False).OrderBy(Function(r) r.IdProcesso).ToList()
         ' Old revisions, students without identity and other years are left out; Gil has no class.
@@ -162,7 +162,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J18_Monitorizacao_ApenasMatriculados()
+    Public Sub Monitorizacao_ApenasMatriculados()
         TestDb.Exec(PROCESSOS)
         ' Filipe's enrolment is annulled and Gil has none.
         Dim registos = DL54_MonitorizacaoService.GetRegistosMonitorizacao(ANO, True)
@@ -172,7 +172,7 @@ Public Class EscolaTests
 
 #End Region
 
-#Region "J23 global syntheses"
+#Region "Global syntheses"
 
     Private Shared Function TextoAna() As String
         Return "Beneficia das seguintes medidas de suporte à aprendizagem e à inclusão:" & NL &
@@ -185,7 +185,7 @@ Public Class EscolaTests
     End Function
 
     <Fact>
-    Public Sub J23_Regular_Periodos_AcrescentaAoTextoExistente()
+    Public Sub Sinteses_Regular_Periodos_AcrescentaAoTextoExistente()
         TestDb.Exec(PROCESSOS)
         TestDb.Exec("INSERT INTO regular.EquipaPedagogicaSintese VALUES (500, 1, 'Bom aluno', 'Texto anterior')")
         DL54_SintesesGlobaisService.AplicarMedidasTurmaPeriodos(False, ANO, 10, 1, -1, "prof", "127.0.0.1")
@@ -198,7 +198,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J23_Regular_IntercalarEMatriculaIgnorada()
+    Public Sub Sinteses_Regular_IntercalarEMatriculaIgnorada()
         TestDb.Exec(PROCESSOS)
         DL54_SintesesGlobaisService.AplicarMedidasTurmaPeriodos(True, ANO, 10, 2, 500, "prof", "127.0.0.1")
         Assert.Null(Sinteses("regular.EquipaPedagogicaSintesesIntercalare"))
@@ -210,7 +210,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J23_Regular_Semestres_GravaTambemNoPeriodoClassico()
+    Public Sub Sinteses_Regular_Semestres_GravaTambemNoPeriodoClassico()
         TestDb.Exec(PROCESSOS)
         DL54_SintesesGlobaisService.AplicarMedidasTurmaSemestres(ANO, 10, New OrganizacaoPeriodo With {.Id = 5, .PeriodoClassico = 1}, -1, "prof", "127.0.0.1")
         DL54_SintesesGlobaisService.AplicarMedidasAlunoSemestres(ANO, 1, 500, New OrganizacaoPeriodo With {.Id = 7, .PeriodoClassico = 0}, "prof", "127.0.0.1")
@@ -218,7 +218,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J23_Texto_DasMedidasDecididas()
+    Public Sub Sinteses_Texto_DasMedidasDecididas()
         TestDb.Exec(PROCESSOS)
         Assert.Equal(TextoAna(), DL54_SintesesGlobaisService.GetMedidasAlunoTextoParaSinteses(ANO, 1))
         Assert.Equal("A" & NL & TextoAna(), DL54_SintesesGlobaisService.GetAndBuildTextoParaSinteses("A", ANO, 1))
@@ -229,7 +229,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J23_Profissional_PeriodosESemestres()
+    Public Sub Sinteses_Profissional_PeriodosESemestres()
         TestDb.Exec(PROCESSOS)
         Dim texto = DL54_SintesesGlobaisService.GetMedidasAlunoTextoParaSinteses(ANO, 4)
         DL54_SintesesGlobaisProfissionalService.AplicarMedidasTurmaPeriodos(ANO, 20, 1, -1, "prof", False, "")
@@ -246,7 +246,7 @@ Public Class EscolaTests
     End Sub
 
     <Fact>
-    Public Sub J23_Profissional_Intercalar()
+    Public Sub Sinteses_Profissional_Intercalar()
         TestDb.Exec(PROCESSOS)
         Dim texto = DL54_SintesesGlobaisService.GetMedidasAlunoTextoParaSinteses(ANO, 4)
         DL54_SintesesGlobaisProfissionalService.AplicarMedidasTurmaPeriodos(ANO, 20, 0, -1, "prof", True, "M1")

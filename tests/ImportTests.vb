@@ -1,4 +1,4 @@
-''' <summary>J17: importing the previous year's processes into the new year.</summary>
+''' <summary>Importing the previous year's processes into the new year.</summary>
 Public Class ImportTests
 
     Public Sub New()

@@ -1,7 +1,7 @@
 Imports InovarDal.QuestionariosCommonObjects
 Imports InovarServices.DALDTOs
 
-''' <summary>J6–J11, J19, J22: referrals, the full process, revisions, deletion, state queries, the audit log, identification of needs.</summary>
+''' <summary>Referrals, the full process, revisions, deletion, state queries, the audit log, identification of needs.</summary>
 Public Class ProcessoTests
 
     Public Sub New()

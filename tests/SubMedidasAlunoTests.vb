@@ -1,4 +1,4 @@
-''' <summary>J13–J15: a student's sub-measures per subject, their marking log and the teacher's justification.</summary>
+''' <summary>A student's sub-measures per subject, their marking log and the teacher's justification.</summary>
 Public Class SubMedidasAlunoTests
 
     Private Const IP As String = "127.0.0.1"
