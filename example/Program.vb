@@ -2,7 +2,7 @@ Imports System.IO
 Imports DL54
 Imports Npgsql
 
-''' <summary>Sets the database of App.config up, lays the official measures of a year and prints what some jobs return.</summary>
+''' <summary>Sets the database of App.config up, lays the official measures of a year and prints what some services return.</summary>
 Module Program
 
     Sub Main()
